@@ -77,7 +77,7 @@ Partial Public Class Form1
         End If
 
 
-        FillSendBuf(g_SendBuffer, CTRLWORD.READ_FLASH, 4, address)
+        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_READ_FLASH, 4, address)
 
         Dim destAddr As UInt16 = 0
 
@@ -101,7 +101,7 @@ Partial Public Class Form1
         g_SendBuffer(g_ParamOffset + 2) = CByte(eepLen \ &H100)
         g_SendBuffer(g_ParamOffset + 3) = CByte(eepLen Mod &H100)
 
-        FillSendBuf(g_SendBuffer, CTRLWORD.READ_EEPROM, 4, address)
+        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_READ_EEPROM, 4, address)
 
         Dim destAddr As UInt16 = 0
 
@@ -136,7 +136,7 @@ Partial Public Class Form1
         g_SendBuffer(g_ParamOffset) = CByte(interval \ &H100)
         g_SendBuffer(g_ParamOffset + 1) = CByte(interval Mod &H100)
 
-        FillSendBuf(g_SendBuffer, CTRLWORD.SEARCH_DEV, 2, address)
+        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_SEARCH, 2, address)
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
             destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
         Else
@@ -374,7 +374,7 @@ Partial Public Class Form1
         Array.Clear(g_SendBuffer, 0, g_SendBuffer.Length)
         Array.Clear(g_RecvBuffer, 0, g_RecvBuffer.Length)
 
-        FillSendBuf(g_SendBuffer, CTRLWORD.APP_SEARCH_DEVICE, 0, address)
+        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_APP_SEARCH, 0, address)
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
             destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
         Else
@@ -466,7 +466,7 @@ Partial Public Class Form1
         Array.Clear(g_SendBuffer, 0, g_SendBuffer.Length)
         Array.Clear(g_RecvBuffer, 0, g_RecvBuffer.Length)
 
-        FillSendBuf(g_SendBuffer, CTRLWORD.APP_ENTER_BOOT, 0, address)
+        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_APP_JUMP, 0, address)
 
         Dim destAddr As UInt16 = 0
 
@@ -495,7 +495,7 @@ Partial Public Class Form1
         g_SendBuffer(g_ParamOffset) = CByte(interval \ &H100)
         g_SendBuffer(g_ParamOffset + 1) = CByte(interval Mod &H100)
 
-        FillSendBuf(g_SendBuffer, CTRLWORD.SEARCH_DEV, 2, 0)
+        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_SEARCH, 2, 0)
         Dim destAddr As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
@@ -522,7 +522,7 @@ Partial Public Class Form1
         ' The device type value takes the fifth parameter byte and must fit in a byte.
         g_SendBuffer(g_ParamOffset + 4) = g_DevType
 
-        FillSendBuf(g_SendBuffer, CTRLWORD.SET_DEV_PARAMS, 5, address)
+        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_SET_PARAM, 5, address)
         Dim destAddr As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
@@ -550,7 +550,7 @@ Partial Public Class Form1
         g_SendBuffer(g_ParamOffset + 3) = CByte(timerout Mod &H100)
         g_SendBuffer(g_ParamOffset + 4) = g_DevType
 
-        FillSendBuf(g_SendBuffer, CTRLWORD.SET_DEV_PARAMS, 5, 0)
+        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_SET_PARAM, 5, 0)
         Dim destAddr As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
@@ -653,7 +653,7 @@ Partial Public Class Form1
         Array.Clear(g_SendBuffer, 0, g_SendBuffer.Length)
         Array.Clear(g_RecvBuffer, 0, g_RecvBuffer.Length)
 
-        FillSendBuf(g_SendBuffer, CTRLWORD.JUMP_TO_APP, 0, address)
+        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_JUMP_TO_APP, 0, address)
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
             destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
         Else
@@ -671,7 +671,7 @@ Partial Public Class Form1
         Array.Clear(g_SendBuffer, 0, g_SendBuffer.Length)
         Array.Clear(g_RecvBuffer, 0, g_RecvBuffer.Length)
 
-        FillSendBuf(g_SendBuffer, CTRLWORD.JUMP_TO_APP, 0, 0)
+        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_JUMP_TO_APP, 0, 0)
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
             destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
         Else

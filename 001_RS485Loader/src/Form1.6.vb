@@ -389,7 +389,7 @@ Partial Public Class Form1
     Private Sub Form1_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
     End Sub
 
-    Private Sub RichTextBox1_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub RichTextBox1_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RichTextBox1.TextChanged
         ' The whole log is cleared once it reaches 65535 characters. No tail is kept.
         If Me.RichTextBox1.TextLength < 65535 Then
             Exit Sub

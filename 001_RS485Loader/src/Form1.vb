@@ -21,11 +21,6 @@ Partial Public Class Form1
     ''' 26624 is 0x6800 in hex.
     ''' </summary>
     Const BOOT_START_ADDR As Integer = 26624
-    ''' <summary>
-    ''' No As clause, so this is typed Object; numeric use of it relies on late binding and fails to
-    ''' compile under Option Strict On.
-    ''' </summary>
-    Property ERASE_CMD_TIMEROUT
 
     ''' <summary>
     ''' UInt16 caps a received length at 65535; LOADER_PKT_LEN (5100) fits with room to spare.
