@@ -2,7 +2,10 @@
 # Builds both parts with their tests and stand-ins, then runs every test under Mono on an X display.
 set -euo pipefail
 cd "$(dirname "$0")"
-dotnet build 001_RS485Loader/RS485Loader.Tests -v q -nologo
+for p in 001_RS485Loader/RS485Loader.Tests 002_TorviMex/TorviMex.Tests 002_TorviMex/Example; do
+  dotnet build "$p" -v q -nologo
+done
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 xvfb-run -a -s "-screen 0 1280x1024x24" mono "$runner" \
-  001_RS485Loader/RS485Loader.Tests/bin/Debug/net48/RS485Loader.Tests.dll
+  001_RS485Loader/RS485Loader.Tests/bin/Debug/net48/RS485Loader.Tests.dll \
+  002_TorviMex/TorviMex.Tests/bin/Debug/net48/TorviMex.Tests.dll

@@ -29,6 +29,20 @@ Public Class Device
     Public Event reportString(ByVal SerialNumber As String, ByRef str As String)
     Friend Delegate Sub dlInputDataMonitorHander()
 
+    Public Sub New(ByVal serialNumber As String)
+        ' Opens the board with this serial number, as listed by searchDevices, and starts polling it.
+        mSerialNumber = serialNumber
+        m_Device = New HIDClass
+        m_Device.OpenHID(usbVid, usbPid, serialNumber)
+        m_Task = New clsThreadTask
+        m_Task.setDevice(Me)
+        m_InputHandler = AddressOf m_Task.InputDataMonitorHander
+        m_Thread = New clsThreadComm
+        AddHandler m_Thread.ThreadDoLoop, AddressOf DeviceReceiveHander
+        AddHandler m_Task.ReportDataReceived, AddressOf ReportDataReceived
+        m_Thread.Start()
+    End Sub
+
     Public Sub Close()
         ' Signal the polling loop to stop before detaching handlers and closing the HID device.
         m_Thread.Close()
