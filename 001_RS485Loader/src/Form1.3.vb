@@ -159,12 +159,12 @@ Partial Public Class Form1
 
             ' A reply to SEARCH_DEV is reported as BOOT, while AppSearchDeviceCmd reports APP.
             bootFlag = "BOOT"
-            ' The model name runs from offset 9 to the end of the reply: g_RecvLen = 20 gives 11
-            ' characters. A reply of 9 bytes or fewer gives "---".
-            retModelNameLen = g_RecvLen - 4 - 5
+            ' The model name runs from after the ID to the end of the reply: g_RecvLen = 20 gives 11
+            ' characters. A reply that ends with the ID gives "---".
+            retModelNameLen = g_RecvLen - 4 - g_ParamOffset
 
             If retModelNameLen > 0 Then
-                devModel = System.Text.Encoding.ASCII.GetString(g_RecvBuffer, 9, retModelNameLen)
+                devModel = System.Text.Encoding.ASCII.GetString(g_RecvBuffer, g_ParamOffset + 4, retModelNameLen)
             Else
                 devModel = "---"
             End If
@@ -382,17 +382,17 @@ Partial Public Class Form1
         End If
         If WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout) Then
 
-            devId = g_RecvBuffer(5).ToString("X02") + " " + _
-            g_RecvBuffer(6).ToString("X02") + " " + _
-            g_RecvBuffer(7).ToString("X02") + " " + _
-            g_RecvBuffer(8).ToString("X02")
+            devId = g_RecvBuffer(g_ParamOffset).ToString("X02") + " " + _
+            g_RecvBuffer(g_ParamOffset + 1).ToString("X02") + " " + _
+            g_RecvBuffer(g_ParamOffset + 2).ToString("X02") + " " + _
+            g_RecvBuffer(g_ParamOffset + 3).ToString("X02")
 
             bootFlag = "APP"
 
-            retModelNameLen = g_RecvLen - 4 - 5
+            retModelNameLen = g_RecvLen - 4 - g_ParamOffset
 
             If retModelNameLen > 0 Then
-                devModel = System.Text.Encoding.ASCII.GetString(g_RecvBuffer, 9, g_RecvLen - 4 - 5)
+                devModel = System.Text.Encoding.ASCII.GetString(g_RecvBuffer, g_ParamOffset + 4, retModelNameLen)
             Else
                 devModel = "---"
             End If

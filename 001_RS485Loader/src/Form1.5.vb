@@ -733,7 +733,7 @@ Partial Public Class Form1
                     If SearchDeviceCmd(UpgradeAddr, id, hd, fm, g_maxRetry, g_UpgradeTimerout) Then
                         If ReadEeprom(WinShowEEP, UpgradeAddr) Then
                             SetStatus(WinShowEEP.ToolStripStatusLabel1, "地址" & UpgradeAddr & "读取完成", COLOR_MESSAGE)
-                            g_ReadBtnPressCnt = 0
+                            g_ReadEepBtnPressCnt = 0
                             DataGridView1.Rows(SelectIndex).Cells(9).Value = "读取"
                         End If
                     End If
