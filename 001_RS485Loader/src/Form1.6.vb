@@ -350,10 +350,8 @@ Partial Public Class Form1
         Dim tmpFileLen As UInt32
         ts = LoadDataFromFile(Me.Tb_HexFilePath.Text)
 
-        ' This is computed before ts is checked. It requires g_LoaderEndAddr >=
-        ' g_HexStartAdd_For_C1, or the UInt32 subtraction throws.
-        tmpFileLen = g_LoaderEndAddr - g_HexStartAdd_For_C1
         If ts = True Then
+            tmpFileLen = g_LoaderEndAddr - g_HexStartAdd_For_C1
             MsgBox("Hex 装载成功！" & vbCrLf & "起始偏移地址 ：" & CStr(g_HexStartAdd_For_C1) & vbCrLf & "    结束地址 ：" & CStr(g_LoaderEndAddr) & vbCrLf & "    文件长度 ：" & CStr(tmpFileLen) & vbCrLf)
             ' The checksum is given g_LoaderEndAddr, not tmpFileLen. The displayed length excludes
             ' the offset but this count does not.
