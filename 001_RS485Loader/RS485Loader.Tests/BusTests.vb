@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' R2, R4, R5 and R9 through Form1 as the program creates it, against the RS485 bus stand-in
 ''' (stubs/RS485Bus) with board 1 in its application and board 2 in its bootloader. Mono can open

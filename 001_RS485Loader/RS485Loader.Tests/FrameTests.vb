@@ -1,6 +1,3 @@
-Imports System.Runtime.InteropServices
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' The rules the bus work rests on: the frames Form1 builds for one address, for a group and for
 ''' PELRETIA_C1; the replies WriteToDevice takes; its retries and timeouts; the CRC blocks of the
