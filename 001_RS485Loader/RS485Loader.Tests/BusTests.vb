@@ -109,13 +109,7 @@ Public Class BusTests
                       Assert.Contains("Upgrade Completed: 2    Upgrade Fail: 0", Status(f, "ToolStripStatusLabel1"))
 
                       ' Each board now runs its application; back in its bootloader it reads out the image.
-                      For Each address As Byte In {1, 2}
-                          Assert.True(CallPrivate(f, "AppJumpCmd", address, 1, 300))
-                          For at = 0 To image.Length - 1 Step 128
-                              Assert.True(CallPrivate(f, "ReadFlashCmd", address, CUInt(&H100 + at), CUShort(128)))
-                              Assert.Equal(image.Skip(at).Take(128), CType(GetField(f, "g_RecvBuffer"), Byte()).Skip(5).Take(128))
-                          Next
-                      Next
+                      AssertBoardsHold(f, image)
                   End Sub, 90)
         End Using
         IO.File.Delete(path)
@@ -123,10 +117,7 @@ Public Class BusTests
 
     ''' <summary>Form1 with its port open on the stand-in, searching addresses 1 to 2 through protocol.</summary>
     Private Function OpenOn(bus As StandIn, protocol As String) As RS485Loader.Form1
-        Dim f = OpenForm()
-        Ctl(f, "Cbo_Port").Text = bus.Path
-        Dim shown = WithModals(AddressOf CType(Ctl(f, "Btn_OpenPort"), Button).PerformClick)
-        Assert.True(CType(GetField(f, "Port"), IO.Ports.SerialPort).IsOpen, "port not open (is stubs/ModemLines preloaded?) " & String.Join(" ", shown))
+        Dim f = OpenOnPort(bus.Path)
         CType(Ctl(f, "num_AddrStart"), NumericUpDown).Value = 1
         CType(Ctl(f, "num_AddrEnd"), NumericUpDown).Value = 2
         Ctl(f, "Tb_DevType").Text = "7"

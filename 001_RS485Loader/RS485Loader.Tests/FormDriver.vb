@@ -87,6 +87,26 @@ Friend Module FormDriver
         Return form
     End Function
 
+    ''' <summary>Form1 shown with its port opened on path through Btn_OpenPort, as a user opens it.</summary>
+    Friend Function OpenOnPort(path As String) As RS485Loader.Form1
+        Dim f = OpenForm()
+        Ctl(f, "Cbo_Port").Text = path
+        Dim shown = WithModals(AddressOf CType(Ctl(f, "Btn_OpenPort"), System.Windows.Forms.Button).PerformClick)
+        Assert.True(CType(GetField(f, "Port"), IO.Ports.SerialPort).IsOpen, "port not open (is stubs/ModemLines preloaded?) " & String.Join(" ", shown))
+        Return f
+    End Function
+
+    ''' <summary>Boards 1 and 2, sent from their application back to their bootloader, read out image at &amp;H100.</summary>
+    Friend Sub AssertBoardsHold(f As RS485Loader.Form1, image As Byte())
+        For Each address As Byte In {1, 2}
+            Assert.True(CallPrivate(f, "AppJumpCmd", address, 1, 300))
+            For at = 0 To image.Length - 1 Step 128
+                Assert.True(CallPrivate(f, "ReadFlashCmd", address, CUInt(&H100 + at), CUShort(128)))
+                Assert.Equal(image.Skip(at).Take(128), CType(GetField(f, "g_RecvBuffer"), Byte()).Skip(5).Take(128))
+            Next
+        Next
+    End Sub
+
     ''' <summary>Calls a Private method; ByRef results come back in args. Overloads are told apart by the argument types.</summary>
     Friend Function CallPrivate(target As Object, name As String, ParamArray args() As Object) As Object
         Return target.GetType().InvokeMember(name, System.Reflection.BindingFlags.InvokeMethod Or ANY_MEMBER, Nothing, target, args)

@@ -152,10 +152,7 @@ Public Class FrameTests
 
     ''' <summary>Form1 shown with its port open on the peer, addressing one board.</summary>
     Private Function OpenOn(peer As Peer) As RS485Loader.Form1
-        Dim f = OpenForm()
-        Ctl(f, "Cbo_Port").Text = peer.Path
-        Dim shown = WithModals(AddressOf CType(Ctl(f, "Btn_OpenPort"), Button).PerformClick)
-        Assert.True(CType(GetField(f, "Port"), IO.Ports.SerialPort).IsOpen, "port not open (is stubs/ModemLines preloaded?) " & String.Join(" ", shown))
+        Dim f = OpenOnPort(peer.Path)
         CallPrivate(f, "JudgeGroupAddr")
         Return f
     End Function

@@ -105,10 +105,7 @@ Public Class ProtocolTests
 
     ''' <summary>Form1 shown with its port open on the peer, speaking protocol to device type 7 with single addresses.</summary>
     Private Function OpenOn(peer As Peer, protocol As String) As RS485Loader.Form1
-        Dim f = OpenForm()
-        Ctl(f, "Cbo_Port").Text = peer.Path
-        Dim shown = WithModals(AddressOf CType(Ctl(f, "Btn_OpenPort"), Button).PerformClick)
-        Assert.True(CType(GetField(f, "Port"), IO.Ports.SerialPort).IsOpen, "port not open (is stubs/ModemLines preloaded?) " & String.Join(" ", shown))
+        Dim f = OpenOnPort(peer.Path)
         Ctl(f, "Cbo_ProType").Text = protocol
         Ctl(f, "Tb_DevType").Text = "7"
         CallPrivate(f, "JudgeGroupAddr")

@@ -38,13 +38,7 @@ Public Class UpgradeReadTests
                       ' Each board answers an application command, then in its bootloader reads out the image.
                       one.Checked = True
                       CallPrivate(f, "JudgeGroupAddr")
-                      For Each address As Byte In {1, 2}
-                          Assert.True(CallPrivate(f, "AppJumpCmd", address, 1, 300))
-                          For at = 0 To image.Length - 1 Step 128
-                              Assert.True(CallPrivate(f, "ReadFlashCmd", address, CUInt(&H100 + at), CUShort(128)))
-                              Assert.Equal(image.Skip(at).Take(128), CType(GetField(f, "g_RecvBuffer"), Byte()).Skip(5).Take(128))
-                          Next
-                      Next
+                      AssertBoardsHold(f, image)
                   End Sub, 90)
         End Using
     End Sub
@@ -149,10 +143,7 @@ Public Class UpgradeReadTests
 
     ''' <summary>Form1 with its port open on the stand-in, on Public Protocol.</summary>
     Private Function OpenOn(bus As StandIn) As RS485Loader.Form1
-        Dim f = OpenForm()
-        Ctl(f, "Cbo_Port").Text = bus.Path
-        Dim shown = WithModals(AddressOf CType(Ctl(f, "Btn_OpenPort"), Button).PerformClick)
-        Assert.True(CType(GetField(f, "Port"), IO.Ports.SerialPort).IsOpen, "port not open (is stubs/ModemLines preloaded?) " & String.Join(" ", shown))
+        Dim f = OpenOnPort(bus.Path)
         Ctl(f, "Cbo_ProType").Text = "Public Protocol"
         Return f
     End Function
