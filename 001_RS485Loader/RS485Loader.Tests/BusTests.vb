@@ -34,14 +34,16 @@ Public Class BusTests
     End Sub
 
     <Theory>
-    <InlineData("Public Protocol", "11 22 33 44")>
-    <InlineData("DORDAREL Protocol", "11 22 33 44")>
-    <InlineData("Customize hex", "0")>
-    <InlineData("Customize text", "0")>
-    Public Sub Search_ListsTheBoardsInBootAndApp_UntilPressedAgain(protocol As String, appId As String)
-        Using bus As New StandIn()
+    <InlineData("Public Protocol", "11 22 33 44", "NANO 485")>
+    <InlineData("Public Protocol", "11 22 33 44", "PELRETIA_C1")>
+    <InlineData("DORDAREL Protocol", "11 22 33 44", "NANO 485")>
+    <InlineData("Customize hex", "0", "NANO 485")>
+    <InlineData("Customize text", "0", "NANO 485")>
+    Public Sub Search_ListsTheBoardsInBootAndApp_UntilPressedAgain(protocol As String, appId As String, busType As String)
+        Using bus As New StandIn(busType)
             RunUI(Sub()
                       Dim f = OpenOn(bus, protocol)
+                      Ctl(f, "Cbo_BusType").Text = busType
                       Search(f)
                       Assert.Equal({"1 NX-APP " & appId & " APP", "2 NX-BOOT 55 66 77 88 BOOT"}, Rows(f))
                       Assert.Equal("Serach", Ctl(f, "Btn_Search").Text)
