@@ -90,6 +90,8 @@ Public Class UpgradeReadTests
                       AddRow(f, 1)
                       ReadTwice(f, 9, 0, New List(Of Integer))
                       Assert.Equal("读取", Grid(f).Rows(0).Cells(9).Value)
+                      ' So the next press starts a new read.
+                      Assert.Equal(0, GetField(f, "g_ReadEepBtnPressCnt"))
                       Dim shown = Application.OpenForms.OfType(Of RS485Loader.ReadFlash).Single()
                       Assert.Equal("地址1读取完成", CType(GetField(shown, "ToolStripStatusLabel1"), ToolStripItem).Text)
                       Assert.Equal(100, ProgressOf(shown))
