@@ -83,15 +83,7 @@ Public Class BusTests
     <Fact>
     Public Sub Upgrade_TakesEveryCheckedBoardToComplete_AndTheBoardsThenHoldTheImage()
         ' 48 records of 16 bytes from &H100: two 512-byte CRC blocks, the second only partly written.
-        Dim image = Enumerable.Range(0, 768).Select(Function(i) CByte((i * 7 + 3) And 255)).ToArray()
-        Dim hex As New Text.StringBuilder
-        For r = 0 To 47
-            Dim rec = New Byte() {16, CByte((&H100 + r * 16) >> 8), CByte((r * 16) And 255), 0}.Concat(image.Skip(r * 16).Take(16)).ToArray()
-            hex.AppendLine(":" & BitConverter.ToString(rec).Replace("-", "") & ((256 - rec.Sum(Function(b) CInt(b)) Mod 256) And 255).ToString("X2"))
-        Next
-        hex.AppendLine(":00000001FF")
-        Dim path = TempFile(".hex", Text.Encoding.ASCII.GetBytes(hex.ToString()))
-
+        Dim image = SampleImage(), path = HexFileOf(image)
         Using bus As New StandIn()
             RunUI(Sub()
                       Dim f = OpenOn(bus, "Public Protocol")
@@ -116,6 +108,61 @@ Public Class BusTests
         End Using
         IO.File.Delete(path)
     End Sub
+
+    ''' <summary>R10 backup upgrade: on PELRETIA_C1 the image goes to the backup area at &amp;H40000 and passes the check there.</summary>
+    <Fact>
+    Public Sub BackupUpgrade_OnPelretiaC1_WritesTheImageFrom40000_AndNotAt0()
+        Dim image = SampleImage(), path = HexFileOf(image)
+        Using bus As New StandIn("PELRETIA_C1")
+            RunUI(Sub()
+                      Dim f = OpenOn(bus, "Public Protocol")
+                      Ctl(f, "Cbo_BusType").Text = "PELRETIA_C1"
+                      Search(f)
+                      CType(Ctl(f, "Chk_BackupUpgrade"), CheckBox).Checked = True ' clears the file path, so the file comes after
+                      CType(Ctl(f, "Chk_UpgradeAllSel"), CheckBox).Checked = True
+                      Ctl(f, "Tb_HexFilePath").Text = path
+                      WithModals(AddressOf CType(Ctl(f, "btn_Reload"), Button).PerformClick)
+                      Assert.Empty(WithModals(AddressOf CType(Ctl(f, "Btn_Upgrade"), Button).PerformClick))
+                      Assert.Contains("Upgrade Completed: 2    Upgrade Fail: 0", Status(f, "ToolStripStatusLabel1"))
+
+                      ' Back in its bootloader each board reads out the image at &H40100 and erased flash at &H100.
+                      For Each address As Byte In {1, 2}
+                          Assert.True(CallPrivate(f, "AppJumpCmd", address, 1, 300))
+                          Assert.Equal(image, ReadC1Flash(f, address, &H40100, image.Length))
+                          Assert.All(ReadC1Flash(f, address, &H100, image.Length), Sub(b) Assert.Equal(&HFF, b))
+                      Next
+                  End Sub, 90)
+        End Using
+        IO.File.Delete(path)
+    End Sub
+
+    Private Function SampleImage() As Byte()
+        Return Enumerable.Range(0, 768).Select(Function(i) CByte((i * 7 + 3) And 255)).ToArray()
+    End Function
+
+    ''' <summary>An Intel HEX file of image in 16-byte records from &amp;H100.</summary>
+    Private Function HexFileOf(image As Byte()) As String
+        Dim hex As New Text.StringBuilder
+        For r = 0 To image.Length \ 16 - 1
+            Dim rec = New Byte() {16, CByte((&H100 + r * 16) >> 8), CByte((r * 16) And 255), 0}.Concat(image.Skip(r * 16).Take(16)).ToArray()
+            hex.AppendLine(":" & BitConverter.ToString(rec).Replace("-", "") & ((256 - rec.Sum(Function(b) CInt(b)) Mod 256) And 255).ToString("X2"))
+        Next
+        hex.AppendLine(":00000001FF")
+        Return TempFile(".hex", Text.Encoding.ASCII.GetBytes(hex.ToString()))
+    End Function
+
+    ''' <summary>
+    ''' count bytes of a PELRETIA_C1 board's flash from at, in one read command framed by Form1 with
+    ''' its 5 parameter bytes (24-bit address, 16-bit length); ReadFlashCmd frames only 4 of them on C1.
+    ''' </summary>
+    Private Function ReadC1Flash(f As RS485Loader.Form1, address As Byte, at As Integer, count As Integer) As Byte()
+        Dim send = CType(GetField(f, "g_SendBuffer"), Byte())
+        Array.Clear(send, 0, send.Length)
+        Call New Byte() {CByte(at >> 16), CByte((at >> 8) And 255), CByte(at And 255), CByte(count >> 8), CByte(count And 255)}.CopyTo(send, 6)
+        CallPrivate(f, "FillSendBuf", send, CByte(97), CUShort(5), CInt(address))
+        Assert.True(CallPrivate(f, "WriteToDevice", send, CUShort(send(2) * 256 + send(3)), GetField(f, "g_RecvBuffer"), CUShort(0), False, 1, 300))
+        Return CType(GetField(f, "g_RecvBuffer"), Byte()).Skip(6).Take(count).ToArray()
+    End Function
 
     ''' <summary>Form1 with its port open on the stand-in, searching addresses 1 to 2 through protocol.</summary>
     Private Function OpenOn(bus As StandIn, protocol As String) As RS485Loader.Form1

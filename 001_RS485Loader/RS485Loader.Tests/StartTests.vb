@@ -8,7 +8,7 @@ Public Class StartTests
         RunUI(Sub()
                   Dim f = OpenForm()
 
-                  Assert.StartsWith("Norrerex Nano485 Loader(", f.Text)
+                  Assert.Equal("Norrerex Nano485 Loader(1.0.0) - ", f.Text)
                   Assert.Equal(720, f.Height)
                   Assert.Equal({"115200", "NANO 485", "0", "31", "100", "500", "3000", "1", "Customize Protocol", "", ""},
                                {"Cbo_Baud", "Cbo_BusType", "num_AddrStart", "num_AddrEnd", "TextBox1", "TextBox2", "Tb_Timeout",
@@ -79,6 +79,18 @@ Public Class StartTests
                   Assert.True(CType(Ctl(g, "opt_ProtocolHexMode"), System.Windows.Forms.RadioButton).Checked)
                   Assert.True(CType(Ctl(g, "Chk_UpgradeAllSel"), System.Windows.Forms.CheckBox).Checked)
                   Assert.Equal(760, g.Height)
+              End Sub)
+    End Sub
+
+    ''' <summary>R13: the log pane keeps text below 65535 characters and clears itself once it gets there.</summary>
+    <Fact>
+    Public Sub Log_ClearsItselfOnceItReaches65535Characters()
+        RunUI(Sub()
+                  Dim log = CType(Ctl(OpenForm(), "RichTextBox1"), System.Windows.Forms.RichTextBox)
+                  log.AppendText(New String("a"c, 60000))
+                  Assert.True(log.TextLength >= 60000)
+                  log.AppendText(New String("b"c, 6000))
+                  Assert.True(log.TextLength < 6000, "log not cleared: " & log.TextLength)
               End Sub)
     End Sub
 End Class

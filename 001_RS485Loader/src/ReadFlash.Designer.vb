@@ -53,7 +53,7 @@ Partial Class ReadFlash
         Me.Button1.Location = New System.Drawing.Point(4, 4)
         Me.Button1.Size = New System.Drawing.Size(90, 26)
         Me.Button1.Name = "Button1"
-        Me.Button1.Text = "Save"
+        Me.Button1.Text = "Button1"
         Me.Button1.TabIndex = 0
         '
         'ReadFlash
