@@ -83,7 +83,7 @@ Public Class BusTests
     <Fact>
     Public Sub Upgrade_TakesEveryCheckedBoardToComplete_AndTheBoardsThenHoldTheImage()
         ' 48 records of 16 bytes from &H100: two 512-byte CRC blocks, the second only partly written.
-        Dim image = SampleImage(), path = HexFileOf(image)
+        Dim image = SampleImage(), path = HexFile(image, &H100)
         Using bus As New StandIn()
             RunUI(Sub()
                       Dim f = OpenOn(bus, "Public Protocol")
@@ -112,7 +112,7 @@ Public Class BusTests
     ''' <summary>R10 backup upgrade: on PELRETIA_C1 the image goes to the backup area at &amp;H40000 and passes the check there.</summary>
     <Fact>
     Public Sub BackupUpgrade_OnPelretiaC1_WritesTheImageFrom40000_AndNotAt0()
-        Dim image = SampleImage(), path = HexFileOf(image)
+        Dim image = SampleImage(), path = HexFile(image, &H100)
         Using bus As New StandIn("PELRETIA_C1")
             RunUI(Sub()
                       Dim f = OpenOn(bus, "Public Protocol")
@@ -138,17 +138,6 @@ Public Class BusTests
 
     Private Function SampleImage() As Byte()
         Return Enumerable.Range(0, 768).Select(Function(i) CByte((i * 7 + 3) And 255)).ToArray()
-    End Function
-
-    ''' <summary>An Intel HEX file of image in 16-byte records from &amp;H100.</summary>
-    Private Function HexFileOf(image As Byte()) As String
-        Dim hex As New Text.StringBuilder
-        For r = 0 To image.Length \ 16 - 1
-            Dim rec = New Byte() {16, CByte((&H100 + r * 16) >> 8), CByte((r * 16) And 255), 0}.Concat(image.Skip(r * 16).Take(16)).ToArray()
-            hex.AppendLine(":" & BitConverter.ToString(rec).Replace("-", "") & ((256 - rec.Sum(Function(b) CInt(b)) Mod 256) And 255).ToString("X2"))
-        Next
-        hex.AppendLine(":00000001FF")
-        Return TempFile(".hex", Text.Encoding.ASCII.GetBytes(hex.ToString()))
     End Function
 
     ''' <summary>

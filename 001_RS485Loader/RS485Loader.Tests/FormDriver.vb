@@ -199,6 +199,17 @@ Friend Module FormDriver
         CType(GetField(dialog, "openSaveButton"), System.Windows.Forms.Button).PerformClick()
     End Sub
 
+    ''' <summary>An Intel HEX file of data from start, 16 bytes a record.</summary>
+    Friend Function HexFile(data As Byte(), start As Integer) As String
+        Dim hex As New Text.StringBuilder
+        For at = 0 To data.Length - 1 Step 16
+            Dim rec = New Byte() {16, CByte((start + at) >> 8), CByte((start + at) And 255), 0}.Concat(data.Skip(at).Take(16)).ToArray()
+            hex.AppendLine(":" & BitConverter.ToString(rec).Replace("-", "") & ((256 - rec.Sum(Function(b) CInt(b)) Mod 256) And 255).ToString("X2"))
+        Next
+        hex.AppendLine(":00000001FF")
+        Return TempFile(".hex", Text.Encoding.ASCII.GetBytes(hex.ToString()))
+    End Function
+
     ''' <summary>Writes bytes to a new file in RunFolder with the given extension and returns its path.</summary>
     Friend Function TempFile(extension As String, content As Byte()) As String
         Dim path As String = System.IO.Path.Combine(RunFolder, Guid.NewGuid().ToString("N") & extension)

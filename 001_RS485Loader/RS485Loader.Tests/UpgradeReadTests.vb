@@ -158,17 +158,6 @@ Public Class UpgradeReadTests
         CallPrivate(f, "JudgeGroupAddr")
     End Sub
 
-    ''' <summary>An Intel HEX file of data from start, 16 bytes a record.</summary>
-    Private Function HexFile(data As Byte(), start As Integer) As String
-        Dim hex As New Text.StringBuilder
-        For at = 0 To data.Length - 1 Step 16
-            Dim rec = New Byte() {16, CByte((start + at) >> 8), CByte((start + at) And 255), 0}.Concat(data.Skip(at).Take(16)).ToArray()
-            hex.AppendLine(":" & BitConverter.ToString(rec).Replace("-", "") & ((256 - rec.Sum(Function(b) CInt(b)) Mod 256) And 255).ToString("X2"))
-        Next
-        hex.AppendLine(":00000001FF")
-        Return TempFile(".hex", Text.Encoding.ASCII.GetBytes(hex.ToString()))
-    End Function
-
     ''' <summary>The hex cells of a read window, row by row.</summary>
     Private Function Dump(shown As RS485Loader.ReadFlash) As IEnumerable(Of String)
         Return DumpGrid(shown).Rows.Cast(Of DataGridViewRow).SelectMany(Function(r) Enumerable.Range(0, 16).Select(Function(c) CStr(r.Cells(c).Value))).ToList()
