@@ -53,6 +53,22 @@ Public Class BusTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' At a first start the tab 4 strings are empty and Customize Protocol is chosen, so an address
+    ''' whose bootloader search goes unanswered gets a bare CR LF, which nothing answers either.
+    ''' </summary>
+    <Fact>
+    Public Sub Search_WithEmptyCustomStrings_GoesOnPastAnAddressWithNoBoard()
+        Using bus As New StandIn()
+            RunUI(Sub()
+                      Dim f = OpenOnPort(bus.Path)
+                      CType(Ctl(f, "num_AddrEnd"), NumericUpDown).Value = 2
+                      Search(f, 1)
+                      Assert.Equal({"2 NX-BOOT 55 66 77 88 BOOT"}, Rows(f))
+                  End Sub, 60)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub RowBoxes_AndSelectAll_ChangeTheSelectedCount()
         Using bus As New StandIn()
@@ -128,8 +144,8 @@ Public Class BusTests
                       ' Back in its bootloader each board reads out the image at &H40100 and erased flash at &H100.
                       For Each address As Byte In {1, 2}
                           Assert.True(CallPrivate(f, "AppJumpCmd", address, 1, 300))
-                          Assert.Equal(image, ReadC1Flash(f, address, &H40100, image.Length))
-                          Assert.All(ReadC1Flash(f, address, &H100, image.Length), Sub(b) Assert.Equal(&HFF, b))
+                          Assert.Equal(image, ReadBack(f, address, &H40100, image.Length))
+                          Assert.All(ReadBack(f, address, &H100, image.Length), Sub(b) Assert.Equal(&HFF, b))
                       Next
                   End Sub, 90)
         End Using
@@ -138,19 +154,6 @@ Public Class BusTests
 
     Private Function SampleImage() As Byte()
         Return Enumerable.Range(0, 768).Select(Function(i) CByte((i * 7 + 3) And 255)).ToArray()
-    End Function
-
-    ''' <summary>
-    ''' count bytes of a PELRETIA_C1 board's flash from at, in one read command framed by Form1 with
-    ''' its 5 parameter bytes (24-bit address, 16-bit length); ReadFlashCmd frames only 4 of them on C1.
-    ''' </summary>
-    Private Function ReadC1Flash(f As RS485Loader.Form1, address As Byte, at As Integer, count As Integer) As Byte()
-        Dim send = CType(GetField(f, "g_SendBuffer"), Byte())
-        Array.Clear(send, 0, send.Length)
-        Call New Byte() {CByte(at >> 16), CByte((at >> 8) And 255), CByte(at And 255), CByte(count >> 8), CByte(count And 255)}.CopyTo(send, 6)
-        CallPrivate(f, "FillSendBuf", send, CByte(97), CUShort(5), CInt(address))
-        Assert.True(CallPrivate(f, "WriteToDevice", send, CUShort(send(2) * 256 + send(3)), GetField(f, "g_RecvBuffer"), CUShort(0), False, 1, 300))
-        Return CType(GetField(f, "g_RecvBuffer"), Byte()).Skip(6).Take(count).ToArray()
     End Function
 
     ''' <summary>Form1 with its port open on the stand-in, searching addresses 1 to 2 through protocol.</summary>
@@ -172,13 +175,13 @@ Public Class BusTests
         Return f
     End Function
 
-    ''' <summary>Presses Search, which scans until pressed again; a timer presses it once both boards are listed.</summary>
-    Private Sub Search(f As RS485Loader.Form1)
+    ''' <summary>Presses Search, which scans until pressed again; a timer presses it once boards (both unless told) are listed.</summary>
+    Private Sub Search(f As RS485Loader.Form1, Optional boards As Integer = 2)
         Dim btn = CType(Ctl(f, "Btn_Search"), Button), grid = CType(Ctl(f, "DataGridView1"), DataGridView)
         Dim started = DateTime.Now
         Using stopper As New Timer With {.Interval = 50}
             AddHandler stopper.Tick, Sub()
-                                         If grid.Rows.Count < 2 AndAlso (DateTime.Now - started).TotalSeconds < 20 Then Return
+                                         If grid.Rows.Count < boards AndAlso (DateTime.Now - started).TotalSeconds < 20 Then Return
                                          stopper.Stop()
                                          btn.PerformClick()
                                      End Sub

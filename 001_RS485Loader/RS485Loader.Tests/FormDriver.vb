@@ -100,12 +100,19 @@ Friend Module FormDriver
     Friend Sub AssertBoardsHold(f As RS485Loader.Form1, image As Byte())
         For Each address As Byte In {1, 2}
             Assert.True(CallPrivate(f, "AppJumpCmd", address, 1, 300))
-            For at = 0 To image.Length - 1 Step 128
-                Assert.True(CallPrivate(f, "ReadFlashCmd", address, CUInt(&H100 + at), CUShort(128)))
-                Assert.Equal(image.Skip(at).Take(128), CType(GetField(f, "g_RecvBuffer"), Byte()).Skip(5).Take(128))
-            Next
+            Assert.Equal(image, ReadBack(f, address, &H100, image.Length))
         Next
     End Sub
+
+    ''' <summary>count bytes (whole 128-byte blocks) of a board's flash from at, each block read by ReadFlashCmd.</summary>
+    Friend Function ReadBack(f As RS485Loader.Form1, address As Byte, at As Integer, count As Integer) As Byte()
+        Dim read As New List(Of Byte)
+        For block = at To at + count - 1 Step 128
+            Assert.True(CallPrivate(f, "ReadFlashCmd", address, CUInt(block), CUShort(128)))
+            read.AddRange(CType(GetField(f, "g_RecvBuffer"), Byte()).Skip(CInt(GetField(f, "g_ParamOffset"))).Take(128))
+        Next
+        Return read.ToArray()
+    End Function
 
     ''' <summary>Calls a Private method; ByRef results come back in args. Overloads are told apart by the argument types.</summary>
     Friend Function CallPrivate(target As Object, name As String, ParamArray args() As Object) As Object

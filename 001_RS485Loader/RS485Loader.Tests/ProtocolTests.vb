@@ -86,6 +86,7 @@ Public Class ProtocolTests
     Public Sub FlashDump_Shows16BytesARow_UnderItsAddress_WithNonPrintablesAsDots()
         RunUI(Sub()
                   Dim f = OpenForm()
+                  CallPrivate(f, "JudgeGroupAddr") ' the reply header's length, as a search leaves it
                   Dim shown As New RS485Loader.ReadFlash()
                   shown.Show()
                   Dim grid = CType(GetField(shown, "DataGridView1"), DataGridView)

@@ -82,11 +82,14 @@ Public Class UpgradeReadTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub ReadEeprom_SyncsTheBoardIntoItsBootloader_ThenShowsIts1024Bytes()
-        Using bus As New StandIn()
+    <Theory>
+    <InlineData("NANO 485")>
+    <InlineData("PELRETIA_C1")>
+    Public Sub ReadEeprom_SyncsTheBoardIntoItsBootloader_ThenShowsIts1024Bytes(busType As String)
+        Using bus As New StandIn(busType)
             RunUI(Sub()
                       Dim f = OpenOn(bus)
+                      Ctl(f, "Cbo_BusType").Text = busType
                       AddRow(f, 1)
                       ReadTwice(f, 9, 0, New List(Of Integer))
                       Assert.Equal("读取", Grid(f).Rows(0).Cells(9).Value)

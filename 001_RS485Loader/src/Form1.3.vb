@@ -20,9 +20,9 @@ Partial Public Class Form1
         k = flashAddr \ 16
         ReadDlg_DataGridView1.Rows.Add()
         ReadDlg_DataGridView1.Rows(k).HeaderCell.Value = Hex$(flashAddr).PadLeft(4, "0")
-        ' One call draws 128 bytes as 8 rows of 16. The payload starts at dataBuf(5), after a
-        ' 5-byte reply header. Column 16 holds the ASCII view of a row and is filled once the row
-        ' is complete.
+        ' One call draws 128 bytes as 8 rows of 16. The payload starts at dataBuf(g_ParamOffset),
+        ' after the reply header (6 bytes on PELRETIA_C1, 5 on the others). Column 16 holds the
+        ' ASCII view of a row and is filled once the row is complete.
         For i = 0 To 127
             If (i >= 16) AndAlso (i Mod 16 = 0) Then
                 For j = 0 To 15
@@ -41,7 +41,7 @@ Partial Public Class Form1
                 ReadDlg_DataGridView1.Rows(k).HeaderCell.Value = Hex$(k * 16).PadLeft(4, "0")
                 ReadDlg_DataGridView1.FirstDisplayedScrollingRowIndex = ReadDlg_DataGridView1.Rows.Count - 1
             End If
-            ReadDlg_DataGridView1.Rows(k).Cells(i Mod 16).Value = Hex$(dataBuf(5 + i)).PadLeft(2, "0")
+            ReadDlg_DataGridView1.Rows(k).Cells(i Mod 16).Value = Hex$(dataBuf(g_ParamOffset + i)).PadLeft(2, "0")
         Next
         ' The loop leaves the ASCII column of the last row empty, so it is filled here.
         For j = 0 To 15
@@ -77,7 +77,7 @@ Partial Public Class Form1
         End If
 
 
-        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_READ_FLASH, 4, address)
+        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_READ_FLASH, If(g_DevType = DEV_TYPE.PELRETIA_C1, 5, 4), address)
 
         Dim destAddr As UInt16 = 0
 
@@ -261,7 +261,7 @@ Partial Public Class Form1
                 ' be at least as long as the bare command.
                 If (RcvedBytes >= SentString.Length - 2) Then '如果接受数据长度为>发送数据的长度
                     Dim buf(RcvedBytes - 1) As Byte
-                    Port.Read(buf, 0, RcvedBytes)
+                    If RcvedBytes > 0 Then Port.Read(buf, 0, RcvedBytes)
                     RcvString = System.Text.Encoding.UTF8.GetString(buf)
                     If Strings.Left(RcvString, SentString.Length - 2) = Strings.Left(SentString, SentString.Length - 2) Then '如果接收到的数据头和发送的一致的话，则判定为接受到了
                         If RcvString.Contains(vbCr) Then
