@@ -4,6 +4,7 @@ Public Class DeviceTests
     Implements IDisposable
 
     Private Const StubSerials As String = "TORVIMEX_STUB_SERIALS"
+    Private Const StubLocked As String = "TORVIMEX_STUB_LOCKED"
     Private ReadOnly Opened As New ArrayList
     Private ReadOnly Reports As New Concurrent.ConcurrentQueue(Of String)
 
@@ -15,6 +16,7 @@ Public Class DeviceTests
         For Each board As Device In Opened
             board.Close()
         Next
+        Environment.SetEnvironmentVariable(StubLocked, Nothing)
     End Sub
 
     Private Function Open(ByVal serialNumber As String) As Device
@@ -55,10 +57,13 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub CheckExist_IsTrueOnlyForAnAttachedSerial()
+    Public Sub CheckExist_IsTrueOnlyForAnAttachedSerial_ThatNoOtherProgramHolds()
+        Environment.SetEnvironmentVariable(StubSerials, "A1,B2,D4")
+        Environment.SetEnvironmentVariable(StubLocked, "D4")
         Assert.True(Open("A1").checkExist())
         Assert.True(Open("B2").checkExist())
         Assert.False(Open("C3").checkExist())
+        Assert.False(Open("D4").checkExist())
     End Sub
 
     <Fact>
@@ -108,6 +113,10 @@ Public Class DeviceTests
         Assert.Equal(New Byte() {5, 1, 2, 3, 4, 5, 6, 7}, report)
         Assert.Equal(0, hid.HID_InputReport(report, 200))
         Assert.Equal(New Byte(7) {}, report)
+        ' The read that timed out is given up, so the next report comes to the next read.
+        Assert.True(hid.HID_OutputReport(6, New Byte() {9, 8, 7, 6, 5, 4, 3}))
+        Assert.Equal(8, hid.HID_InputReport(report, 200))
+        Assert.Equal(New Byte() {6, 9, 8, 7, 6, 5, 4, 3}, report)
         hid.CloseHID()
     End Sub
 

@@ -7,6 +7,7 @@ Partial Module FileIOApiDeclarations
     Public Declare Auto Function CreateEvent Lib "kernel32" (ByVal lpEventAttributes As IntPtr, ByVal bManualReset As Boolean, ByVal bInitialState As Boolean, ByVal lpName As String) As IntPtr
     Public Declare Function WaitForSingleObject Lib "kernel32" (ByVal hHandle As IntPtr, ByVal dwMilliseconds As Int32) As Int32
     Public Declare Function CloseHandle Lib "kernel32" (ByVal hObject As IntPtr) As Boolean
+    Public Declare Function CancelIo Lib "kernel32" (ByVal hFile As IntPtr) As Boolean
 End Module
 
 Partial Module DeviceManagementApiDeclarations

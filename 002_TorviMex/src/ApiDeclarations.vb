@@ -1,6 +1,10 @@
-' Structures and enums of the Windows API that HIDClass uses. They are compiled in every build;
-' the functions are in ApiDeclarations.Windows.vb, or in the HidStack stand-in where HidStub is set.
+' Structures, enums and constants of the Windows API that HIDClass uses. They are compiled in every
+' build; the functions are in ApiDeclarations.Windows.vb, or in the HidStack stand-in where HidStub
+' is set.
 Partial Module FileIOApiDeclarations
+
+    ' What CreateFile gives when the open fails.
+    Public ReadOnly INVALID_HANDLE_VALUE As New IntPtr(-1)
 
     ' HIDClass takes its size with Len, which allows no IntPtr field, and never passes it on.
     Public Structure SECURITY_ATTRIBUTES

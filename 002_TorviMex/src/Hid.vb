@@ -37,7 +37,7 @@ Class HIDClass
     Private InputBuffer(1) As Byte
     Private FeatureReportBuffer(1) As Byte
 
-    Public Sub Finalize()
+    Protected Overrides Sub Finalize()
         CloseHID()
     End Sub
 
@@ -54,6 +54,7 @@ Class HIDClass
         ' becomes &H2345.
         MyVendorID = iMyvendorId And &HFFFF
         MyProductID = iMyProductId And &HFFFF
+        CloseAllHandles()
         Return FindTheHid(MySerialNumber)
     End Function
 
@@ -97,10 +98,9 @@ Class HIDClass
         Dim DataBuffer(256) As Byte
         Dim ManufacturerString As String = ""
 
-        ' The whole buffer is decoded, so the result carries the characters after the text's
-        ' terminating NUL. The serial-number function cuts at the first NUL instead.
+        ' The text ends at its terminating NUL, as in the serial-number function.
         If HidD_GetManufacturerString(HIDHandle, DataBuffer(0), UBound(DataBuffer)) Then
-            ManufacturerString = System.Text.Encoding.Unicode.GetString(DataBuffer)
+            ManufacturerString = System.Text.Encoding.Unicode.GetString(DataBuffer).Split(ChrW(0))(0)
 
         End If
         Return ManufacturerString
@@ -111,7 +111,7 @@ Class HIDClass
         Dim ProductString As String = ""
 
         If HidD_GetProductString(HIDHandle, DataBuffer(0), UBound(DataBuffer)) Then
-            ProductString = System.Text.Encoding.Unicode.GetString(DataBuffer)
+            ProductString = System.Text.Encoding.Unicode.GetString(DataBuffer).Split(ChrW(0))(0)
 
         End If
         Return ProductString
@@ -209,8 +209,10 @@ Class HIDClass
                     '    we have successfully got a buffer passback
                     Success = True
                 Case &H102
-                    ' WAIT_TIMEOUT: the timer expired without a report,
+                    ' WAIT_TIMEOUT: the timer expired without a report, so the read is cancelled
+                    ' (the next one reuses its buffer and event);
                     ' fall through and return 0 so the caller can decide what to do
+                    CancelIo(ReadHandle)
                 Case Else
                     ' the board went away and didn't send back the read buffer,
                     ' so free our handles
@@ -432,6 +434,8 @@ Class HIDClass
                             HIDInfo = CloseHandle(HIDHandle)
                         End If
                     End If
+                    ' A handle closed above is forgotten, so no later close can reach a reused value.
+                    If Not DeviceDetected Then HIDHandle = System.IntPtr.Zero
 
                     ' Keep looking until we find the device or there are no devices left to examine.
                     i = i + 1
@@ -450,10 +454,12 @@ Class HIDClass
                 ' timeout. The write handle below is synchronous.
                 ReadHandle = CreateFile(MyDevicePathName, EFileAccess.GENERIC_READ, EFileShare.FILE_SHARE_READ Or EFileShare.FILE_SHARE_WRITE, System.IntPtr.Zero, ECreationDisposition.OPEN_EXISTING, EFileAttributes.FILE_FLAG_OVERLAPPED, System.IntPtr.Zero)
 
-                If ReadHandle = System.IntPtr.Zero Then
+                ' A device that refuses the open (held exclusively, for example) gives INVALID_HANDLE_VALUE.
+                If ReadHandle = System.IntPtr.Zero OrElse ReadHandle = INVALID_HANDLE_VALUE Then
                     DeviceDetected = False
                 Else
                     WriteHandle = CreateFile(MyDevicePathName, EFileAccess.GENERIC_WRITE, EFileShare.FILE_SHARE_READ Or EFileShare.FILE_SHARE_WRITE, System.IntPtr.Zero, ECreationDisposition.OPEN_EXISTING, 0, System.IntPtr.Zero)
+                    If WriteHandle = INVALID_HANDLE_VALUE Then DeviceDetected = False
 
                     ' Discards input reports already queued for the read handle, so the first
                     ' HID_InputReport returns a report that arrived after opening.

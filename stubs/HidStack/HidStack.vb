@@ -4,6 +4,7 @@
 ' Boards: VID 2156, PID 0801, 8-byte input and output reports (report id + 7 data bytes), one for each
 ' serial number in TORVIMEX_STUB_SERIALS (e.g. "A1,B2"; unset: no board). A board answers each
 ' output report with the same report as an input report, queued for every handle open for reading.
+' A board in TORVIMEX_STUB_LOCKED is held by another program: opens for reading or writing fail.
 Friend NotInheritable Class HidStack
 
     ' An open handle to a board, with its input reports and its pending overlapped read.
@@ -73,18 +74,6 @@ Friend NotInheritable Class HidStack
         port.Done.Set()
     End Sub
 
-    ' A read still pending when its wait times out is dropped, so a later report waits for the next
-    ' read instead of landing in one nobody waits for.
-    Friend Shared Function TimedOut(ByVal done As Threading.WaitHandle) As Int32
-        SyncLock Gate
-            If done.WaitOne(0) Then Return 0
-            For Each port In Table.Values.OfType(Of Port)()
-                If port.Done Is done Then port.Buffer = Nothing
-            Next
-        End SyncLock
-        Return &H102
-    End Function
-
     ' Writes the text as zero-terminated UTF-16 into the caller's buffer, which starts at buffer.
     Friend Shared Function PutString(ByVal text As String, ByRef buffer As Byte, ByVal length As Int32) As Boolean
         Dim bytes = System.Text.Encoding.Unicode.GetBytes(text & ChrW(0))
@@ -100,11 +89,12 @@ End Class
 
 Partial Module FileIOApiDeclarations
 
-    ' A path that is no attached board gives INVALID_HANDLE_VALUE.
+    ' A path that is no attached board, or a read or write open of a locked one, gives INVALID_HANDLE_VALUE.
     Public Function CreateFile(ByVal lpFileName As String, ByVal dwDesiredAccess As EFileAccess, ByVal dwShareMode As EFileShare, ByVal lpSecurityAttributes As IntPtr, ByVal dwCreationDisposition As ECreationDisposition, ByVal dwFlagsAndAttributes As EFileAttributes, ByVal hTemplateFile As IntPtr) As IntPtr
-        If Array.IndexOf(HidStack.Paths(), lpFileName) < 0 Then Return New IntPtr(-1)
-        Return HidStack.Add(New HidStack.Port With {.Path = lpFileName, .Serial = lpFileName.Substring(lpFileName.LastIndexOf("#"c) + 1),
-                                                    .Reads = (dwDesiredAccess And EFileAccess.GENERIC_READ) <> 0})
+        If Array.IndexOf(HidStack.Paths(), lpFileName) < 0 Then Return INVALID_HANDLE_VALUE
+        Dim serial = lpFileName.Substring(lpFileName.LastIndexOf("#"c) + 1)
+        If dwDesiredAccess <> 0 AndAlso If(Environment.GetEnvironmentVariable("TORVIMEX_STUB_LOCKED"), "").Split(","c).Contains(serial) Then Return INVALID_HANDLE_VALUE
+        Return HidStack.Add(New HidStack.Port With {.Path = lpFileName, .Serial = serial, .Reads = (dwDesiredAccess And EFileAccess.GENERIC_READ) <> 0})
     End Function
 
     ' Overlapped: resets the event, which is set once a report has landed in lpBuffer.
@@ -137,11 +127,21 @@ Partial Module FileIOApiDeclarations
         Dim done = TryCast(HidStack.Find(hHandle), Threading.WaitHandle)
         If done Is Nothing Then Return -1 ' WAIT_FAILED
         If done.WaitOne(dwMilliseconds) Then Return 0
-        Return HidStack.TimedOut(done)
+        Return &H102 ' WAIT_TIMEOUT; a read waited on stays pending
     End Function
 
     Public Function CloseHandle(ByVal hObject As IntPtr) As Boolean
         Return HidStack.Remove(hObject)
+    End Function
+
+    ' Drops the handle's pending read, so the next report waits for the next read.
+    Public Function CancelIo(ByVal hFile As IntPtr) As Boolean
+        Dim port = TryCast(HidStack.Find(hFile), HidStack.Port)
+        If port Is Nothing Then Return False
+        SyncLock HidStack.Gate
+            port.Buffer = Nothing
+        End SyncLock
+        Return True
     End Function
 
 End Module
