@@ -36,6 +36,7 @@ Public Class BusTests
     <Theory>
     <InlineData("Public Protocol", "11 22 33 44", "NANO 485")>
     <InlineData("Public Protocol", "11 22 33 44", "PELRETIA_C1")>
+    <InlineData("Public Protocol", "11 22 33 44", "CH592")>
     <InlineData("DORDAREL Protocol", "11 22 33 44", "NANO 485")>
     <InlineData("Customize hex", "0", "NANO 485")>
     <InlineData("Customize text", "0", "NANO 485")>
@@ -49,6 +50,8 @@ Public Class BusTests
                       Assert.Equal("Serach", Ctl(f, "Btn_Search").Text)
                       Assert.Equal("Serach completed. Total devices: 2", Status(f, "tssl_Status"))
                       Assert.StartsWith("Total Devices: 2 ", Status(f, "ToolStripStatusLabel1"))
+                      ' The bootloader search runs at 512000 baud on the PELRETIA_C1 device type, at 2400 on the others.
+                      Assert.Contains("波特率设置成功：" & If(busType = "NANO 485", "2400", "512000"), Ctl(f, "RichTextBox1").Text)
                   End Sub, 60)
         End Using
     End Sub

@@ -33,9 +33,11 @@ Public Class FrameTests
     End Sub
 
     <Fact>
-    Public Sub C1Frame_HasABigEndianLengthInBytes2To3_ChecksumIn4_AddressIn5()
+    Public Sub C1Frame_HasABigEndianLengthInBytes2To3_ChecksumIn4_AddressIn5_AfterGroupAddressingOnAnotherBus()
         RunUI(Sub()
                   Dim f As New RS485Loader.Form1()
+                  CType(Ctl(f, "chk_GroupAddEn"), CheckBox).Checked = True
+                  CallPrivate(f, "JudgeGroupAddr")
                   Ctl(f, "Cbo_BusType").Text = "PELRETIA_C1"
                   CallPrivate(f, "UpdateDevType")
                   CallPrivate(f, "JudgeGroupAddr")
@@ -68,6 +70,24 @@ Public Class FrameTests
                       Dim args As Object() = {CByte(5), "", "", "", 0, 300}
                       Assert.Equal(taken, CallPrivate(f, "SearchDeviceCmd", args))
                       If taken Then Assert.Equal({"11 22 33 44", "BOOT", "M"}, args.Skip(1).Take(3))
+                  End Sub)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub C1Reply_LongerThan255Bytes_IsReadWhole_ThoughItComesInPieces()
+        ' A board's answer to a 512-byte flash read: sequence number, command + &H10, length, checksum, address, data.
+        Using peer As New Peer(Function(m, n)
+                                   Dim r = New Byte() {m(0), CByte(m(1) + &H10), 2, 6, 0, m(5)}.Concat(Enumerable.Repeat(CByte(&HA5), 512)).ToArray()
+                                   r(4) = Cks(r)
+                                   Return r
+                               End Function)
+            RunUI(Sub()
+                      Dim f = OpenOnPort(peer.Path)
+                      Ctl(f, "Cbo_BusType").Text = "PELRETIA_C1"
+                      CallPrivate(f, "JudgeGroupAddr")
+                      Assert.True(CallPrivate(f, "ReadFlashCmd", CByte(5), 0UI, CUShort(512)))
+                      Assert.Equal(CUShort(518), GetField(f, "g_RecvLen"))
                   End Sub)
         End Using
     End Sub
@@ -112,10 +132,10 @@ Public Class FrameTests
                       SetField(f, "g_HexStartAdd_For_C1", CUInt(&H100))
                       SetField(f, "g_LoaderEndAddr", CUInt(&H400))
                       Assert.True(CallPrivate(f, "CheckCmd", CByte(5), 0, 300))
-                      ' End address, a spare byte, then blocks &H100 and &H300 of &H200 bytes each.
+                      ' End address, then blocks &H100 and &H300 of &H200 bytes each.
                       Dim sent = peer.Take().Single()
-                      Assert.Equal(New Byte() {103, 12}, sent.Skip(1).Take(2))
-                      Assert.Equal(New Byte() {5, 4, 0, 0}.Concat(crc(&H100, &H200)).Concat(crc(&H300, &H200)), sent.Skip(4))
+                      Assert.Equal(New Byte() {103, 11}, sent.Skip(1).Take(2))
+                      Assert.Equal(New Byte() {5, 4, 0}.Concat(crc(&H100, &H200)).Concat(crc(&H300, &H200)), sent.Skip(4))
                       status = 0
                       Assert.False(CallPrivate(f, "CheckCmd", CByte(5), 0, 300))
 
@@ -221,7 +241,11 @@ Friend Class Peer
                     count = received.Count
                 End SyncLock
                 Dim r = answer(m, count)
-                If r IsNot Nothing Then write(master, r, New IntPtr(r.Length))
+                ' Written in pieces of at most 256 bytes, 20 ms apart, as a slow line brings them.
+                For at = 0 To If(r Is Nothing, -1, r.Length - 1) Step 256
+                    If at > 0 Then Threading.Thread.Sleep(20)
+                    write(master, r.Skip(at).Take(256).ToArray(), New IntPtr(Math.Min(256, r.Length - at)))
+                Next
             End If
         Loop
     End Sub

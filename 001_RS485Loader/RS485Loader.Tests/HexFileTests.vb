@@ -70,18 +70,35 @@ Public Class HexFileTests
     Public Sub HexFile_PutsEachDataRecordAtTheExtendedLinearAddress()
         RunUI(Sub()
                   Dim f As New RS485Loader.Form1()
-                  Dim data = Enumerable.Range(0, 16).Select(Function(i) CByte(i)).ToArray()
+                  Dim data = Enumerable.Range(0, 32).Select(Function(i) CByte(i)).ToArray() ' a record may carry 32 bytes
                   Dim more = Enumerable.Range(&HA0, 12).Select(Function(i) CByte(i)).ToArray()
                   ' Lower-case hex digits are read too, in the length ("0c") as in the data.
-                  Dim text = Rec(0, 4, 0, 1) & Rec(0, 0, data) & Rec(&H10, 0, more).ToLower() & Rec(0, 1)
+                  Dim text = Rec(0, 4, 0, 1) & Rec(0, 0, data) & Rec(&H20, 0, more).ToLower() & Rec(0, 1)
                   Assert.True(Load(f, ".hex", Ascii(text)))
 
                   Dim buffer = CType(GetField(f, "g_LoaderDataBuffer"), Byte())
                   Assert.Equal(&H10000UI, CUInt(GetField(f, "g_HexStartAdd_For_C1")))
-                  Assert.Equal(&H1001CUI, CUInt(GetField(f, "g_LoaderEndAddr")))
-                  Assert.Equal(data.Concat(more), buffer.Skip(&H10000).Take(28))
+                  Assert.Equal(&H1002CUI, CUInt(GetField(f, "g_LoaderEndAddr")))
+                  Assert.Equal(data.Concat(more), buffer.Skip(&H10000).Take(44))
                   Assert.Equal(&HFF, buffer(&HFFFF)) ' gaps read as erased flash
-                  Assert.Equal(&HFF, buffer(&H1001C))
+                  Assert.Equal(&HFF, buffer(&H1002C))
+              End Sub)
+    End Sub
+
+    ''' <summary>The hex view of a file: 16 bytes a row under its address, then the row's printable characters.</summary>
+    <Fact>
+    Public Sub HexView_SpreadsALongRecordOverRows_AndShowsEachRowsOwnCharacters()
+        RunUI(Sub()
+                  Dim f As New RS485Loader.Form1()
+                  Dim shown As New RS485Loader.ReadFlash()
+                  shown.Show()
+                  Dim grid = CType(GetField(shown, "DataGridView1"), System.Windows.Forms.DataGridView)
+                  Dim text = Rec(0, 0, Ascii("0123456789:;<=>?@ABCDEFGHIJKLMNO")) & Rec(&H20, 0, Ascii("AB")) & Rec(0, 1)
+                  CallPrivate(f, "ShowHexFileData", grid, TempFile(".hex", Ascii(text)))
+                  Dim rows = grid.Rows.Cast(Of System.Windows.Forms.DataGridViewRow).ToList()
+                  Assert.Equal({"0000", "0010", "0020"}, rows.Select(Function(r) CStr(r.HeaderCell.Value)))
+                  Assert.Equal({"0123456789:;<=>?", "@ABCDEFGHIJKLMNO", "AB"}, rows.Select(Function(r) CStr(r.Cells(16).Value)))
+                  Assert.Equal({"41", "42", "--"}, Enumerable.Range(0, 3).Select(Function(c) CStr(rows(2).Cells(c).Value)))
               End Sub)
     End Sub
 

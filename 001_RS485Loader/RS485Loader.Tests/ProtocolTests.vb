@@ -47,6 +47,9 @@ Public Class ProtocolTests
                       ' Source 0, sequence number 1, device type, address, length, checksum, search: sent once.
                       Dim sent = peer.Take().Single()
                       Assert.Equal(New Byte() {0, 1, 7, 5, 7, &H2B, &HC0}, sent)
+                      ' With the port closed the jump goes nowhere, and says so.
+                      CType(GetField(f, "Port"), IO.Ports.SerialPort).Close()
+                      Assert.False(CallPrivate(f, "AllAppJumpCmd", CByte(5), 0, 300))
               End Sub)
         End Using
     End Sub
@@ -63,21 +66,24 @@ Public Class ProtocolTests
               End Sub)
     End Sub
 
+    ''' <summary>answers holds the answer to each try, split by "/"; the search tries that often.</summary>
     <Theory>
     <InlineData("SCAN 5|NX-APP", "NX-APP")>
     <InlineData("SCAN 6|NX-APP", Nothing)>
     <InlineData("SCAN 5 NX-APP", Nothing)>
     <InlineData("SCAN 5|", Nothing)>
-    Public Sub TextSearch_TakesAnAnswerThatEchoesTheLineAndHoldsACr_AndReadsTheModelAfterIt(answer As String, model As String)
-        Using peer As New Peer(Function(m, n) Text.Encoding.ASCII.GetBytes(answer.Replace("|", vbCr)))
+    <InlineData("SCAN 5 NX-APP/SCAN 5|NX-APP", "NX-APP")>
+    Public Sub TextSearch_TakesAnAnswerThatEchoesTheLineAndHoldsACr_AndReadsTheModelAfterIt(answers As String, model As String)
+        Dim tries = answers.Split("/"c)
+        Using peer As New Peer(Function(m, n) Text.Encoding.ASCII.GetBytes(tries(n - 1).Replace("|", vbCr)))
             RunUI(Sub()
                       Dim f = OpenOn(peer, "Customize Protocol")
                       CType(Ctl(f, "opt_ProtocolTextMode"), RadioButton).Checked = True
                       Ctl(f, "tb_CustomeProtocol_Serach").Text = "SCAN <ADD>"
-                      Dim args As Object() = {CByte(5), "", "", "", 0, 300}
+                      Dim args As Object() = {CByte(5), "", "", "", tries.Length - 1, 300}
                       Assert.Equal(model IsNot Nothing, CallPrivate(f, "AllAppSearchDeviceCmd", args))
                       If model IsNot Nothing Then Assert.Equal(model, args(3))
-                      Assert.Equal("SCAN 5" & vbCrLf, Text.Encoding.ASCII.GetString(peer.Take().Single()))
+                      Assert.Equal(Enumerable.Repeat("SCAN 5" & vbCrLf, tries.Length), peer.Take().Select(Function(sent) Text.Encoding.ASCII.GetString(sent)))
                   End Sub)
         End Using
     End Sub

@@ -78,6 +78,10 @@ Public Class UpgradeReadTests
                       Dim expected = Enumerable.Repeat(CByte(&HFF), &H100).Concat(image).Concat(Enumerable.Repeat(CByte(&HFF), &H6800 - &H400))
                       Assert.Equal(expected.Select(Function(b) b.ToString("X2")), Dump(shown))
                       Assert.Equal("6700", DumpGrid(shown).Rows(&H670).HeaderCell.Value)
+
+                      ' Closing the window while a read syncs ends the sync.
+                      PressTwice(Sub() ClickCell(f, 7, 0), Function() CStr(Grid(f).Rows(0).Cells(7).Value) = "BOOT区", AddressOf f.Close)
+                      Assert.True(f.IsDisposed)
                   End Sub, 120)
         End Using
     End Sub

@@ -369,11 +369,12 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' For PELRETIA_C1 this returns before touching g_GroupAddrFlag, so that flag keeps whatever value
-    ''' it last had.
+    ''' PELRETIA_C1 always takes a single address: its parameters start at 6, where a group bitmap
+    ''' would lie.
     ''' </summary>
     Private Sub JudgeGroupAddr()
         If g_DevType = DEV_TYPE.PELRETIA_C1 Then
+            g_GroupAddrFlag = False
             g_ParamOffset = 6
             Return
         End If
@@ -441,7 +442,7 @@ Partial Public Class Form1
             ' The bootloader search runs at a fixed baud first: 2400, or 512000 for PELRETIA_C1. If
             ' nothing answers, the application search is tried at the baud chosen in the combo
             ' box. The chosen baud is always restored afterwards.
-            If Cbo_BusType.Text <> "PELRETIA_C1" Then
+            If g_DevType <> DEV_TYPE.PELRETIA_C1 Then
                 SetPortBaud(2400)
             Else
                 SetPortBaud(512000)

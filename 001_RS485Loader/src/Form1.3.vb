@@ -210,7 +210,7 @@ Partial Public Class Form1
 
         Dim i As Byte
         Dim ComFlag As Boolean = False
-        Dim beginTime As System.UInt32
+        Dim beginTime As Integer
         Dim RcvedBytes As Integer = 0
         Dim lastRcvedBytes As Integer = 0
         Dim stayCnt As Integer = 0
@@ -223,6 +223,8 @@ Partial Public Class Form1
             RichTextBox_Show("TX retry = " & i & "," & SentString, COLOR_MESSAGE)
             ComFlag = UartSentBuf_TextMode(SentString)
             RcvedBytes = 0
+            lastRcvedBytes = 0
+            stayCnt = 0
             WaitSendComp(SentString.Length)
 
             ' PB_485 gets an extra wait of 0.8 ms per sent character before listening: 20
@@ -428,14 +430,14 @@ Partial Public Class Form1
                                     ByVal timeout As Integer) As Boolean
 
         If (Cbo_ProType.Text = "DORDAREL Protocol") Then
-            Return g_PelretiaBus.JumpBootCmd(Val(Tb_DevType.Text), Port, address, g_GroupAddrFlag, CType(g_DevType, PelretiaBus.DEV_TYPE), g_maxRetry, g_UpgradeTimerout)
+            Return g_PelretiaBus.JumpBootCmd(Val(Tb_DevType.Text), Port, address, g_GroupAddrFlag, CType(g_DevType, PelretiaBus.DEV_TYPE), maxRetry, timeout)
         ElseIf (Cbo_ProType.Text = "Public Protocol") Then
-            Return AppJumpCmd(address, g_maxRetry, g_UpgradeTimerout)
+            Return AppJumpCmd(address, maxRetry, timeout)
         ElseIf (Cbo_ProType.Text = "Customize Protocol") Then
             If (Opt_ProtocolMode = 0) Then
-                Return JumpToAppByCustomProtocol(address, g_maxRetry, g_UpgradeTimerout)
+                Return JumpToAppByCustomProtocol(address, maxRetry, timeout)
             ElseIf (Opt_ProtocolMode = 1) Then
-                Return JumpToAppByCustomProtocol_TEXT_MODE(address, g_maxRetry, g_UpgradeTimerout)
+                Return JumpToAppByCustomProtocol_TEXT_MODE(address, maxRetry, timeout)
             End If
         End If
         Return False
@@ -564,9 +566,8 @@ Partial Public Class Form1
 
     ''' <summary>
     ''' Parses space-separated hex tokens such as "01 03 &lt;ADD&gt; &lt;CKS&gt;" into g_SendBuffer
-    ''' and returns the byte count. &lt;TYPE&gt; is read from Tb_DevType as a decimal number. On a
-    ''' bad token the count so far is returned, and g_CustomProtocolPacketLen keeps its earlier
-    ''' value.
+    ''' and returns the byte count. &lt;TYPE&gt; is read from Tb_DevType as a decimal number. A bad
+    ''' token is logged and gives 0, so nothing is sent.
     ''' </summary>
     Private Function TextStringToByteArray(ByVal txtString As String, ByVal address As Byte) As UInt16
         Dim sections() As String
@@ -612,7 +613,9 @@ Partial Public Class Form1
             g_CustomProtocolPacketLen = i  '保留包的长度
             Return CType(i, UInt16)
         Catch ex As Exception
-            Return CType(i, UInt16)
+            RichTextBox_Show(ex.Message, COLOR_ERROR)
+            g_CustomProtocolPacketLen = 0
+            Return 0
         End Try
 
     End Function
@@ -687,7 +690,7 @@ Partial Public Class Form1
         Dim i As Byte
         Dim comFlag As Boolean = False
         Dim uartFlag As Boolean = False
-        Dim beginTime As System.UInt32
+        Dim beginTime As Integer
         Dim rcvedBytes As Integer = 0
         Dim totalBytes As UInt16 = 0
         Dim stayCnt As Integer = 0
@@ -721,9 +724,9 @@ Partial Public Class Form1
                     uartFlag = False
                     beginTime = My.Computer.Clock.TickCount
 
-                    ' The loop ends after 20 consecutive empty polls of about 1 ms each, or when
-                    ' timeout ms pass without a new byte. Any non-empty reply counts as success;
-                    ' the caller checks the content.
+                    ' Once bytes have come, the loop ends after 20 consecutive empty polls of about
+                    ' 1 ms each; it also ends when timeout ms pass without a new byte. Any
+                    ' non-empty reply counts as success; the caller checks the content.
                     Do
                         Try
                             rcvedBytes = Port.BytesToRead
@@ -738,7 +741,7 @@ Partial Public Class Form1
                             totalBytes += rcvedBytes
                             stayCnt = 0
                             uartFlag = True
-                        Else
+                        ElseIf totalBytes > 0 Then
                             stayCnt += 1
                             If stayCnt >= 20 Then
                                 stayCnt = 0

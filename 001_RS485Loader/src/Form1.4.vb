@@ -22,7 +22,7 @@ Partial Public Class Form1
         Dim tryCnt As Byte = 0
         Dim retFlag As Boolean = False
         Dim sendFlag As Boolean = False
-        Dim lastTime As UInt32
+        Dim lastTime As Integer
         Dim bytesCnt As Integer = 0
         Dim recvCnt As UInt16 = 0
 
@@ -43,7 +43,7 @@ Partial Public Class Form1
                     sendFlag = False
                     ' The timeout runs from the last byte received, not from the send, because
                     ' each chunk restarts it. A reply that keeps trickling in is waited for until
-                    ' 255 bytes are collected.
+                    ' the receive buffer is full.
                     lastTime = My.Computer.Clock.TickCount
                     Do
                         Try
@@ -73,7 +73,7 @@ Partial Public Class Form1
                                 End If
                             End If
                         End If
-                    Loop Until ((My.Computer.Clock.TickCount - lastTime) > timeout Or recvCnt >= 255)
+                    Loop Until ((My.Computer.Clock.TickCount - lastTime) > timeout Or recvCnt >= recvBuf.Length)
 
                     If (sendFlag) Then
                         RichTextBox_Show("RX", recvBuf, recvCnt, COLOR_MESSAGE)
@@ -239,7 +239,7 @@ Partial Public Class Form1
                 Case Else
                     Cbo_Baud.Text = 9600
                     Port.BaudRate = 9600
-                    Port.DtrEnable = True
+                    Port.DtrEnable = False
             End Select
         End If
         If Port.IsOpen Then
@@ -397,7 +397,7 @@ Partial Public Class Form1
                     ' Bootloader traffic uses a fixed rate, 512000 for PELRETIA_C1 and 2400 for every
                     ' other bus type. Application traffic and the data transfer use the rate
                     ' chosen in Cbo_Baud.
-                    If (Not Cbo_BusType.Text = "PELRETIA_C1") Then
+                    If (g_DevType <> DEV_TYPE.PELRETIA_C1) Then
                         SetPortBaud(2400)
                     Else
                         SetPortBaud(512000)
@@ -410,7 +410,7 @@ Partial Public Class Form1
                 Loop
                 SetStatus("Set Parameter", COLOR_MESSAGE)
                 showItemStatus("Set Parameter", COLOR_MESSAGE)
-                If (Not Cbo_BusType.Text = "PELRETIA_C1") Then
+                If (g_DevType <> DEV_TYPE.PELRETIA_C1) Then
                     SetPortBaud(2400)
                 Else
                     SetPortBaud(512000)
@@ -584,7 +584,7 @@ Partial Public Class Form1
                         Do
                             '1. 群设置波特率
                             SetStatus("DevAdd: " & addr & ", Handshaking...", COLOR_MESSAGE)
-                            If (Not Cbo_BusType.Text = "PELRETIA_C1") Then
+                            If (g_DevType <> DEV_TYPE.PELRETIA_C1) Then
                                 SetPortBaud(2400)
                             Else
                                 SetPortBaud(512000)
@@ -613,7 +613,7 @@ Partial Public Class Form1
                                             ' After the jump the device is given 1000 ms before it
                                             ' is addressed again at the boot rate.
                                             Delay(1000)
-                                            If (Cbo_BusType.Text <> "PELRETIA_C1") Then
+                                            If (g_DevType <> DEV_TYPE.PELRETIA_C1) Then
                                                 SetPortBaud(2400)
                                             Else
                                                 SetPortBaud(512000)

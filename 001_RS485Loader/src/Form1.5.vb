@@ -137,10 +137,11 @@ Partial Public Class Form1
         End If
 
         '获取到CRC16校验码
+        ' The CRCs follow the end address: 3 bytes on PELRETIA_C1, 2 on the others.
         CalcCRC16(g_LoaderDataBuffer, g_LoaderEndAddr, pbDest, pnSize)
-        Array.Copy(pbDest, 0, g_SendBuffer, g_ParamOffset + 3, pnSize)
+        Array.Copy(pbDest, 0, g_SendBuffer, g_ParamOffset + If(g_DevType = DEV_TYPE.PELRETIA_C1, 3, 2), pnSize)
 
-        FillSendBuf(g_SendBuffer, &H67, pnSize + 3, address)
+        FillSendBuf(g_SendBuffer, &H67, pnSize + If(g_DevType = DEV_TYPE.PELRETIA_C1, 3, 2), address)
 
         If g_DevType = DEV_TYPE.PELRETIA_C1 Then
             ' This is the index of the status byte in the reply. PELRETIA_C1 frames carry a two-byte
@@ -210,7 +211,7 @@ Partial Public Class Form1
             CalcCRC16(g_LoaderDataBuffer, g_LoaderEndAddr, pbDest, pnSize)
             Array.Copy(pbDest, 0, g_SendBuffer, g_ParamOffset + 3, pnSize)
 
-            FillSendBuf(g_SendBuffer, &H67, pnSize + 2, 0)
+            FillSendBuf(g_SendBuffer, &H67, pnSize + 3, 0)
 
             checklen = CType(g_SendBuffer(2) * 256 + g_SendBuffer(3), UInt16)
         Else
@@ -276,6 +277,7 @@ Partial Public Class Form1
         ReDim FileBuffer(CInt(fsLogicFile.Length - 1))
 
         fsLogicFile.Read(FileBuffer, 0, FileBuffer.Length)
+        fsLogicFile.Close()
 
         Dim md5Code As Byte() = MD5.Create.ComputeHash(FileBuffer)
 
@@ -285,7 +287,7 @@ Partial Public Class Form1
 
 
     Private Function LoadDataFromFile(ByVal path As String) As Boolean
-        Dim fsHexFile As FileStream
+        Dim fsHexFile As FileStream = Nothing
         Dim FileSize As Integer
         Dim ret As Boolean
 
@@ -299,6 +301,7 @@ Partial Public Class Form1
             ' Files over 2 MB are rejected. g_LoaderHexFileBuffer must hold at least the file
             ' length, or the Read throws and the load fails through the Catch.
             If fsHexFile.Length > 2 * 1024 * 1024 Then
+                fsHexFile.Close()
                 Return False
             Else
                 FileSize = CInt(fsHexFile.Length)
@@ -307,6 +310,7 @@ Partial Public Class Form1
             fsHexFile.Close()
         Catch ex As Exception
             ' Any open or read failure ends as a plain False with no message.
+            If fsHexFile IsNot Nothing Then fsHexFile.Close()
             Return False
         End Try
 
@@ -349,8 +353,8 @@ Partial Public Class Form1
             dataBuffer(i) = 255
         Next
 
-        ReDim CheckSumBuff(31)
-        ReDim respCheckSumBuff(15)
+        ReDim CheckSumBuff(509)
+        ReDim respCheckSumBuff(254)
         checSumRet = True
 
         AddrOffset = 0
@@ -372,13 +376,13 @@ Partial Public Class Form1
                 If loopEnd > &H0 Then
                     Dim CheckSumCode As Byte = (StrToHex(hexBuffer(i + 9 + loopEnd * 2)) * 16 + StrToHex(hexBuffer(i + 10 + loopEnd * 2)))
 
-                    ReDim checkSrcBuff(41)
-                    ReDim checkDestBuff(20)
-                    Array.Clear(checkSrcBuff, 0, 42)
-                    Array.Clear(checkDestBuff, 0, 21)
+                    ReDim checkSrcBuff(519)
+                    ReDim checkDestBuff(259)
+                    Array.Clear(checkSrcBuff, 0, 520)
+                    Array.Clear(checkDestBuff, 0, 260)
                     ' Count, address, type, data and checksum fields take 5 + LL bytes, so 2*LL +
-                    ' 10 characters. LL = 16 gives 42 characters and 21 bytes, exactly filling
-                    ' checkSrcBuff and checkDestBuff, so data records must carry at most 16 bytes.
+                    ' 10 characters. LL = 16 gives 42 characters and 21 bytes; the buffers hold the
+                    ' largest record, LL = 255.
                     Dim copyLen As UInt16 = loopEnd * 2 + 10
                     Array.Copy(hexBuffer, i + 1, checkSrcBuff, 0, copyLen)
                     StrToHex(checkDestBuff, checkSrcBuff, CType(copyLen / 2, UInt16))
@@ -387,8 +391,8 @@ Partial Public Class Form1
                         Return False
                     End If
 
-                    Array.Clear(CheckSumBuff, 0, 32)
-                    Array.Clear(respCheckSumBuff, 0, 16)
+                    Array.Clear(CheckSumBuff, 0, 510)
+                    Array.Clear(respCheckSumBuff, 0, 255)
                     Array.Copy(hexBuffer, i + 9, CheckSumBuff, 0, loopEnd * 2)
                     StrToHex(respCheckSumBuff, CheckSumBuff, CType(loopEnd, UInt16))
                 End If
@@ -653,7 +657,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub DataGridView1_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles DataGridView1.CellContentClick
-        ' Exceptions from any of these actions are swallowed, so a failure shows nothing here.
+        ' Exceptions from any of these actions end them with their message in the log.
         Try
             If e.ColumnIndex = 7 Then
                 ShowReadFlash(&H8000)
@@ -677,7 +681,7 @@ Partial Public Class Form1
                 UpdateCountInfo()
             End If
         Catch ex As Exception
-
+            RichTextBox_Show(ex.Message, COLOR_ERROR)
         End Try
     End Sub
 
@@ -699,7 +703,7 @@ Partial Public Class Form1
             ' the counter past 1.
             While (g_ReadEepBtnPressCnt = 1)
 
-                If Cbo_BusType.Text <> "PELRETIA_C1" Then
+                If g_DevType <> DEV_TYPE.PELRETIA_C1 Then
                     ' Boot commands go out at 2400 baud, or 512000 for PELRETIA_C1, before the port
                     ' returns to the chosen baud rate.
                     SetPortBaud(2400)
@@ -723,7 +727,7 @@ Partial Public Class Form1
                 DataGridView1.Rows(SelectIndex).Cells(9).Value = "正在读取"
                 WinShowEEP.Show()
                 SetStatus(WinShowEEP.ToolStripStatusLabel1, "读取EEPROM：正在读取地址" & UpgradeAddr, COLOR_MESSAGE)
-                If Cbo_BusType.Text <> "PELRETIA_C1" Then
+                If g_DevType <> DEV_TYPE.PELRETIA_C1 Then
                     SetPortBaud(2400)
                 Else
                     SetPortBaud(512000)

@@ -46,7 +46,7 @@ Partial Public Class Form1
 
             '正在同步 中状态，等待按钮改变
             Do While (g_ReadBtnPressCnt = 1)    '正在同步
-                If Me.Cbo_BusType.Text <> "PELRETIA_C1" Then
+                If g_DevType <> DEV_TYPE.PELRETIA_C1 Then
                     SetPortBaud(2400)  '标准模式,先用2400,是因为MBED板子开发板有gpio口
                 Else
                     SetPortBaud(512000)  'C1集中器，先用512000波特率
@@ -78,7 +78,7 @@ Partial Public Class Form1
                 SetStatus(sub_Form_ReadBootFirmware.ToolStripStatusLabel1, "读取FLASH：" & "正在读取地址" & CStr(CurrentAddr), COLOR_MESSAGE)
 
                 '先设置参数
-                If Me.Cbo_BusType.Text <> "PELRETIA_C1" Then
+                If g_DevType <> DEV_TYPE.PELRETIA_C1 Then
                     SetPortBaud(2400)
                 Else
                     SetPortBaud(512000)  'C1集中器，先用512000波特率
@@ -118,9 +118,10 @@ Partial Public Class Form1
             onestr = "["
             ' The stamp is yyyyMMddHHmmssfff, followed by the milliseconds since the previous log
             ' line. The first line measures from the field's default value, so it is large.
-            onestr = onestr & String.Format("{0}{1}{2}{3}{4}{5}{6}", Now.Year, Now.Month.ToString.PadLeft(2, "0"), Now.Day.ToString.PadLeft(2, "0"), _
-                                            Now.Hour.ToString.PadLeft(2, "0"), Now.Minute.ToString.PadLeft(2, "0"), _
-                                            Now.Second.ToString.PadLeft(2, "0"), Now.Millisecond.ToString.PadLeft(3, "0"))
+            Dim stamp As DateTime = Now
+            onestr = onestr & String.Format("{0}{1}{2}{3}{4}{5}{6}", stamp.Year, stamp.Month.ToString.PadLeft(2, "0"), stamp.Day.ToString.PadLeft(2, "0"), _
+                                            stamp.Hour.ToString.PadLeft(2, "0"), stamp.Minute.ToString.PadLeft(2, "0"), _
+                                            stamp.Second.ToString.PadLeft(2, "0"), stamp.Millisecond.ToString.PadLeft(3, "0"))
 
             onestr = onestr & "] ["
             Dim X As TimeSpan = Now - g_RichTextBoxLastTick
@@ -205,12 +206,13 @@ Partial Public Class Form1
         Dim StartAdd As UInt16
         Dim StartAdd_Str As UInt16
         Dim data_len As Byte
-        Dim HexDataStr(31) As Byte
-        Dim HexDataHex(15) As Byte
+        Dim HexDataStr(509) As Byte
+        Dim HexDataHex(254) As Byte
         Dim check As Byte
         Dim j, k, l As UInt16
-        Dim AscDataStr(41) As Byte
-        Dim CheckDataHex(20) As Byte
+        Dim part, rowLen As UInt16
+        Dim AscDataStr(519) As Byte
+        Dim CheckDataHex(259) As Byte
         Dim CheckDataStr_Len As UInt16
 
         Dim g_tempBuf1(1023999) As Byte
@@ -247,17 +249,16 @@ Partial Public Class Form1
                 ' Zero-length records are skipped before this check.
                 data_len = StrToHex(g_tempBuf1(i + 8))
 
-                Array.Clear(HexDataStr, 0, 32)
-                Array.Clear(HexDataHex, 0, 16)
-                ' The buffers hold 32 characters (16 data bytes), so records must carry at most 16
-                ' data bytes.
+                Array.Clear(HexDataStr, 0, 510)
+                Array.Clear(HexDataHex, 0, 255)
+                ' The buffers hold the largest record, 255 data bytes.
                 Array.Copy(g_tempBuf1, i + 9, HexDataStr, 0, DataLen * 2)
                 StrToHex(HexDataHex, HexDataStr, DataLen)
 
                 check = StrToHex(g_tempBuf1(i + 9 + DataLen * 2)) * 16 + StrToHex(g_tempBuf1(i + 10 + DataLen * 2))
 
-                Array.Clear(AscDataStr, 0, 42)
-                Array.Clear(CheckDataHex, 0, 21)
+                Array.Clear(AscDataStr, 0, 520)
+                Array.Clear(CheckDataHex, 0, 260)
                 ' The checksum covers the count, address, type, data and checksum bytes: DataLen +
                 ' 5 bytes. For example, DataLen 16 gives 42 characters and 21 bytes, and a valid
                 ' record sums to 0 modulo 256.
@@ -271,40 +272,43 @@ Partial Public Class Form1
                     End If
 
                     ' Each grid row holds 16 bytes, and a record goes into the row of its start
-                    ' address. Records are expected to start on 16-byte boundaries, e.g. address
-                    ' &H0120 goes into row 18.
-                    StartAdd_Str = StartAdd / 16
-                    If StartAdd_Str = showDataGridView1.Rows.Count Then
-                        showDataGridView1.Rows.Add()
-                        showDataGridView1.Rows(StartAdd_Str).HeaderCell.Value = Hex(StartAdd).PadLeft(4, "0")
-                        For k = 0 To 15
-                            showDataGridView1.Rows(StartAdd_Str).Cells(k).Value = "--"
-                        Next k
-                    ElseIf StartAdd_Str > showDataGridView1.Rows.Count Then
-                        ' Adds rows up to and including the target row, each labelled with its
-                        ' base address and filled with "--". For example, with 3 rows and a target
-                        ' row of 5, rows 3, 4 and 5 are added.
-                        For l = 0 To StartAdd_Str - showDataGridView1.Rows.Count
+                    ' address, a longer record on into the rows after it. Records are expected to
+                    ' start on 16-byte boundaries, e.g. address &H0120 goes into row 18.
+                    For part = 0 To (DataLen - 1) \ 16
+                        StartAdd_Str = StartAdd / 16 + part
+                        rowLen = Math.Min(16, DataLen - part * 16)
+                        If StartAdd_Str = showDataGridView1.Rows.Count Then
                             showDataGridView1.Rows.Add()
-                            showDataGridView1.Rows(showDataGridView1.Rows.Count - 1).HeaderCell.Value = Hex((showDataGridView1.Rows.Count - 1) * 16).PadLeft(4, "0")
+                            showDataGridView1.Rows(StartAdd_Str).HeaderCell.Value = Hex(StartAdd + part * 16).PadLeft(4, "0")
                             For k = 0 To 15
-                                showDataGridView1.Rows(showDataGridView1.Rows.Count - 1).Cells(k).Value = "--"
+                                showDataGridView1.Rows(StartAdd_Str).Cells(k).Value = "--"
                             Next k
-                        Next l
-                    End If
-
-                    For j = 0 To (DataLen - 1)
-                        showDataGridView1.Rows(StartAdd_Str).Cells(j).Value = Hex(HexDataHex(j)).PadLeft(2, "0")
-                    Next j
-
-                    Array.Copy(HexDataHex, 0, ASC_Buf, 0, DataLen)
-                    For j = 0 To (DataLen - 1)
-                        ' Bytes outside printable ASCII 32..126 are shown as '.'.
-                        If ((ASC_Buf(j) < 32) Or (ASC_Buf(j) > 126)) Then
-                            ASC_Buf(j) = 46
+                        ElseIf StartAdd_Str > showDataGridView1.Rows.Count Then
+                            ' Adds rows up to and including the target row, each labelled with its
+                            ' base address and filled with "--". For example, with 3 rows and a target
+                            ' row of 5, rows 3, 4 and 5 are added.
+                            For l = 0 To StartAdd_Str - showDataGridView1.Rows.Count
+                                showDataGridView1.Rows.Add()
+                                showDataGridView1.Rows(showDataGridView1.Rows.Count - 1).HeaderCell.Value = Hex((showDataGridView1.Rows.Count - 1) * 16).PadLeft(4, "0")
+                                For k = 0 To 15
+                                    showDataGridView1.Rows(showDataGridView1.Rows.Count - 1).Cells(k).Value = "--"
+                                Next k
+                            Next l
                         End If
-                    Next j
-                    showDataGridView1.Rows(StartAdd_Str).Cells(16).Value = Encoding.ASCII.GetString(ASC_Buf)
+
+                        For j = 0 To (rowLen - 1)
+                            showDataGridView1.Rows(StartAdd_Str).Cells(j).Value = Hex(HexDataHex(part * 16 + j)).PadLeft(2, "0")
+                        Next j
+
+                        Array.Copy(HexDataHex, part * 16, ASC_Buf, 0, rowLen)
+                        For j = 0 To (rowLen - 1)
+                            ' Bytes outside printable ASCII 32..126 are shown as '.'.
+                            If ((ASC_Buf(j) < 32) Or (ASC_Buf(j) > 126)) Then
+                                ASC_Buf(j) = 46
+                            End If
+                        Next j
+                        showDataGridView1.Rows(StartAdd_Str).Cells(16).Value = Encoding.ASCII.GetString(ASC_Buf, 0, rowLen)
+                    Next part
 
                 Else
                     ' A bad record is reported and skipped, and scanning continues. Each bad
@@ -398,7 +402,9 @@ Partial Public Class Form1
     Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         g_SearchStart = False
         g_UpgradeFlag = False
-        ' The flags are cleared before the port is closed.
+        g_ReadBtnPressCnt = 0
+        g_ReadEepBtnPressCnt = 0
+        ' The flags are cleared before the port is closed, so the search, upgrade and read loops end.
         If Port.IsOpen = True Then
             Port.Close()
         End If

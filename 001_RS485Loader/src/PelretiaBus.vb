@@ -91,7 +91,7 @@ Public Class PelretiaBus
         Dim retryCount As Byte = 0
         Dim res As Boolean = False
         Dim uartSend As Boolean = False
-        Dim startTime As UInt32
+        Dim startTime As Integer
         Dim n As Integer = 0
         Dim recvTotalLen As UShort = 0
 
@@ -208,12 +208,13 @@ Public Class PelretiaBus
     End Sub
 
     ''' <summary>
-    ''' Polls every millisecond until the driver's output buffer is empty.
+    ''' Polls every millisecond until the driver's output buffer is empty, or at once when the port
+    ''' is closed.
     ''' </summary>
     Private Sub WaitSendComp(ByVal port As System.IO.Ports.SerialPort)
         Do
             Delay(1)
-        Loop Until port.BytesToWrite = 0
+        Loop Until Not port.IsOpen OrElse port.BytesToWrite = 0
     End Sub
 
     Private Function UartSendBuf(ByVal port As System.IO.Ports.SerialPort, ByVal buf() As Byte, ByVal len As UInt16) As Boolean
@@ -260,7 +261,7 @@ Public Class PelretiaBus
         Return res
     End Function
 
-    Dim g_RichTextBoxLastTick As UInt32
+    Dim g_RichTextBoxLastTick As Integer
     Private Sub RichTextBox_AddTick()
         Dim str As String = ""
 

@@ -90,11 +90,11 @@ Public Class Board
                 Dim d(Num(m, p + 2, 2) - 1) As Byte
                 Array.Copy(Eeprom, Num(m, p, 2), d, 0, d.Length)
                 Return d
-            Case 103                    ' check: end address, then from p + 3 one CRC16 per block
-                Dim e = Num(m, p, w), b = If(C1, &H800, &H200), n = (m.Length - p - 3) \ 2
+            Case 103                    ' check: end address, then one CRC16 per block
+                Dim e = Num(m, p, w), b = If(C1, &H800, &H200), n = (m.Length - p - w) \ 2
                 Dim ok = Low >= 0 AndAlso n = Math.Max(1, (e - Low + b - 1) \ b) AndAlso Low + n * b <= Flash.Length
                 For i = 0 To n - 1
-                    If ok Then ok = CRC16.NetCRC16(Flash, Low + i * b, b, "") = Num(m, p + 3 + 2 * i, 2)
+                    If ok Then ok = CRC16.NetCRC16(Flash, Low + i * b, b, "") = Num(m, p + w + 2 * i, 2)
                 Next
                 Return {CByte(If(ok, 1, 0))}
             Case 104                    ' jump to application

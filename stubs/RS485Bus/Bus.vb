@@ -210,7 +210,7 @@ Module Bus
     End Function
 
     ''' <summary>
-    ''' Reads a tab 4 string as the loader's TextStringToByteArray does (it stops at a bad token) and
+    ''' Reads a tab 4 string as the loader's TextStringToByteArray does (a bad token sends nothing) and
     ''' tells whether m is that frame for board b: &lt;SN&gt; takes any value, &lt;CKS&gt; must be the
     ''' checksum of the frame with its own slot zero.
     ''' </summary>
@@ -225,7 +225,7 @@ Module Bus
                 Case "<CKS>" : cksAt = i
                 Case "<SN>"
                 Case Else
-                    If Not Integer.TryParse(t, Globalization.NumberStyles.HexNumber, Nothing, v) OrElse v > 255 Then Exit For
+                    If Not Integer.TryParse(t, Globalization.NumberStyles.HexNumber, Nothing, v) OrElse v > 255 Then Return False
                     If m(i) <> v Then Return False
             End Select
             i += 1
