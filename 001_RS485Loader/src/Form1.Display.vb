@@ -5,22 +5,6 @@ Imports System.ComponentModel
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    '控件显示的数据格式 
-    '0,16进制
-    '1,文本格式
-
-    '硬件接口模块提供的数据存储区
-    '最后一个数据区的地址是哪个？可以知道总共有多少有效数据。
-
-    '搜索超时时间
-    '升级超时时间
-
-    '重试次数
-
-    '表明读取按钮现在是第几个按下。
-
-    'Required by the Windows Form Designer
-
     Private Sub ShowReadFlash(ByVal endAddr As UInt32)
         Dim sub_Form_ReadBootFirmware As New ReadFlash
         Dim CurrentRowNumb As UInt16

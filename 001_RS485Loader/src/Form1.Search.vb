@@ -3,11 +3,16 @@ Imports System.IO.Ports
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
+    '控件显示的数据格式
+    '0,16进制
+    '1,文本格式
     Public Opt_ProtocolMode As Integer = 1
     Public Property ERASE_CMD_TIMEROUT = 1000
+    'Declare the RichTextBox Color used In Form
     Private COLOR_ERROR As Color = Color.Red
     Private COLOR_NORMAL As Color = Color.Blue
     Private COLOR_MESSAGE As Color = Color.Black
+    '硬件接口模块提供的数据存储区
     Private g_SendBuffer(LOADER_PKT_LEN - 1) As Byte
     Private g_RecvBuffer(LOADER_PKT_LEN - 1) As Byte
     Private g_HexStartAdd_For_C1 As UInt32 = 0
@@ -15,25 +20,35 @@ Partial Public Class Form1
     Private g_Download_ParamLenght_Pre_Package As UInt16 = 130
 
     Private g_SearchStart As Boolean = False
+    '群升级标示
     Private g_GroupAddrFlag As Boolean = False
     Private g_SendSn As Byte = 1
+    '升级标志
     Private g_UpgradeFlag As Boolean = False
+    '升级/停止 按键按下次数
     Private g_UpgradeBtnPressCnt As Byte = 0
+    '设备类型
     Private g_DevType As DEV_TYPE = DEV_TYPE.NANO_485
     Private g_PELRETIACxPackageLen As UInt32 = &H800
     Private g_PELRETIACxBackupAppOffsetAddr As UInt32 = &H40000
 
+    '搜索次数
     Private g_SearchCount As Int32 = 0
+    '选中次数
     Private g_SelectCount As Int32 = 0 'Number of seleted item for upgrade
+    '成功次数
     Private g_SuccessCount As Int32 = 0
+    '失败次数
     Private g_FailCount As Int32 = 0
 
     Private g_LoaderHexFile As HexFile
+    '数据buffer
     Private g_LoaderHexFileBuffer(&H1FFFFF) As Byte
     Private g_LoaderHexFileLen As UInt32
     Private g_LoaderDataBuffer(&H1FFFFF) As Byte
     Private g_LoaderDataBufferLen As UInt32
 
+    '表明读取按钮现在是第几个按下。
     Private g_ReadBtnPressCnt As Integer = 0  'When Read start action press button "read", cnt++
     Private g_ReadEepBtnPressCnt As Integer = 0
 
@@ -47,6 +62,7 @@ Partial Public Class Form1
 
     Private g_RcvedString As String = ""
 
+    '通信同步标示
     Private g_SyncFlag As Boolean = False
 
     Public Sub New()

@@ -4,18 +4,6 @@ Imports System.Threading
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    'Declare the RichTextBox Color used In Form
-    '群升级标示
-    '升级标志
-    '升级/停止 按键按下次数
-    '设备类型
-    '搜索次数
-    '选中次数
-    '成功次数
-    '失败次数
-    '数据buffer
-    '通信同步标示
-
 #Region "CommPortOpera"
     '写数据到从机
     Private Function WriteToDevice(ByVal sendBuf() As Byte, ByVal sendLen As UInt16, ByRef recvBuf() As Byte, ByRef recvLen As UInt16, ByVal groupFlag As Boolean, ByVal maxRetry As Integer, ByVal timeout As Integer) As Boolean

@@ -29,6 +29,7 @@ Partial Public Class Form1
 
     Dim g_ParamOffset As UInt16
 
+    '最后一个数据区的地址是哪个？可以知道总共有多少有效数据。
     Dim g_LoaderEndAddr As UInt32
 
     Dim g_PelretiaBus As PelretiaBus
@@ -40,11 +41,15 @@ Partial Public Class Form1
     ''' </summary>
     Dim g_RichTextBoxLastTick As DateTime
 
+    '搜索超时时间
     Private SEARCH_TIMEROUT As UInt16
+    '升级超时时间
     Private g_UpgradeTimerout As UInt16
 
+    '重试次数
     Dim g_maxRetry As UInt16
 
+    'Required by the Windows Form Designer
     Private components As IContainer
 
     Friend WithEvents Label3 As Label
