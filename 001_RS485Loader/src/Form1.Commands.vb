@@ -84,9 +84,9 @@ Partial Public Class Form1
         ' C1 frames hold the destination address big-endian in bytes 2 and 3; other types hold it
         ' in byte 2 only.
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
+            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(2)
+            destAddr = g_SendBuffer(FMT.LEN)
         End If
         Return WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, g_maxRetry, g_UpgradeTimerout)
     End Function
@@ -106,9 +106,9 @@ Partial Public Class Form1
         Dim destAddr As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
+            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(2)
+            destAddr = g_SendBuffer(FMT.LEN)
         End If
         Return WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, g_maxRetry, g_UpgradeTimerout)
     End Function
@@ -138,9 +138,9 @@ Partial Public Class Form1
 
         FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_SEARCH, 2, address)
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
+            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(2)
+            destAddr = g_SendBuffer(FMT.LEN)
         End If
 
         If WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout) Then
@@ -378,9 +378,9 @@ Partial Public Class Form1
 
         FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_APP_SEARCH, 0, address)
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
+            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(2)
+            destAddr = g_SendBuffer(FMT.LEN)
         End If
         If WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout) Then
 
@@ -415,9 +415,9 @@ Partial Public Class Form1
         ElseIf (Cbo_ProType.Text = "Public Protocol") Then
             Return AppSearchDeviceCmd(address, devId, bootFlag, devModel, maxRetry, timeout)
         ElseIf (Cbo_ProType.Text = "Customize Protocol") Then
-            If (Opt_ProtocolMode = 0) Then
+            If (Opt_ProtocolMode = OPT_PROTOCOL_MODE.HEX_MODE) Then
                 Return AppSerachDeviceCmd_ByCustom(address, devId, bootFlag, devModel, maxRetry, timeout)
-            ElseIf (Opt_ProtocolMode = 1) Then
+            ElseIf (Opt_ProtocolMode = OPT_PROTOCOL_MODE.TEXT_MODE) Then
                 Return AppSerachDeviceCmd_ByCustom_TextMode(address, devId, bootFlag, devModel, maxRetry, timeout)
             Else
                 Return False
@@ -434,9 +434,9 @@ Partial Public Class Form1
         ElseIf (Cbo_ProType.Text = "Public Protocol") Then
             Return AppJumpCmd(address, maxRetry, timeout)
         ElseIf (Cbo_ProType.Text = "Customize Protocol") Then
-            If (Opt_ProtocolMode = 0) Then
+            If (Opt_ProtocolMode = OPT_PROTOCOL_MODE.HEX_MODE) Then
                 Return JumpToAppByCustomProtocol(address, maxRetry, timeout)
-            ElseIf (Opt_ProtocolMode = 1) Then
+            ElseIf (Opt_ProtocolMode = OPT_PROTOCOL_MODE.TEXT_MODE) Then
                 Return JumpToAppByCustomProtocol_TEXT_MODE(address, maxRetry, timeout)
             End If
         End If
@@ -453,9 +453,9 @@ Partial Public Class Form1
         Dim destAddr As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
+            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(2)
+            destAddr = g_SendBuffer(FMT.LEN)
         End If
         Return WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
 
@@ -473,9 +473,9 @@ Partial Public Class Form1
         Dim destAddr As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
+            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(2)
+            destAddr = g_SendBuffer(FMT.LEN)
         End If
         Return WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
 
@@ -501,9 +501,9 @@ Partial Public Class Form1
         Dim destAddr As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
+            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(2)
+            destAddr = g_SendBuffer(FMT.LEN)
         End If
         WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
     End Sub
@@ -528,9 +528,9 @@ Partial Public Class Form1
         Dim destAddr As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
+            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(2)
+            destAddr = g_SendBuffer(FMT.LEN)
         End If
         Return WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, g_maxRetry, g_UpgradeTimerout)
     End Function
@@ -556,9 +556,9 @@ Partial Public Class Form1
         Dim destAddr As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
+            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(2)
+            destAddr = g_SendBuffer(FMT.LEN)
         End If
         WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
     End Sub
@@ -658,9 +658,9 @@ Partial Public Class Form1
 
         FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_JUMP_TO_APP, 0, address)
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
+            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(2)
+            destAddr = g_SendBuffer(FMT.LEN)
         End If
         Return WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
     End Function
@@ -676,9 +676,9 @@ Partial Public Class Form1
 
         FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_JUMP_TO_APP, 0, 0)
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(2) * &H100 + g_SendBuffer(3))
+            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(2)
+            destAddr = g_SendBuffer(FMT.LEN)
         End If
         WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, g_maxRetry, g_UpgradeTimerout)
     End Sub

@@ -19,7 +19,7 @@ Partial Public Class Form1
         CurrentColumnNumb = Me.DataGridView1.CurrentCell.ColumnIndex
 
         ' The address cell is converted to Byte, so values above 255 or non-numeric text throw.
-        CurrentAddr = DataGridView1.Rows(CurrentRowNumb).Cells(2).Value
+        CurrentAddr = DataGridView1.Rows(CurrentRowNumb).Cells(COLS.ADDR).Value
 
         ' The read button cycles g_ReadBtnPressCnt through 0, 1 and 2. The first press loops here
         ' until a later press changes the counter. That later press runs inside this loop's
@@ -33,7 +33,7 @@ Partial Public Class Form1
                 If g_DevType <> DEV_TYPE.PELRETIA_C1 Then
                     SetPortBaud(2400)  '标准模式,先用2400,是因为MBED板子开发板有gpio口
                 Else
-                    SetPortBaud(512000)  'C1集中器，先用512000波特率
+                    SetPortBaud(HANDSHAKE_BAUD)  'C1集中器，先用512000波特率
                 End If
 
                 RichTextBox_Show("发送Boot搜索命令", COLOR_ERROR)
@@ -65,7 +65,7 @@ Partial Public Class Form1
                 If g_DevType <> DEV_TYPE.PELRETIA_C1 Then
                     SetPortBaud(2400)
                 Else
-                    SetPortBaud(512000)  'C1集中器，先用512000波特率
+                    SetPortBaud(HANDSHAKE_BAUD)  'C1集中器，先用512000波特率
                 End If
 
                 ' Parameters are sent at the bootstrap baud and carry the configured baud and
@@ -415,12 +415,12 @@ Partial Public Class Form1
     End Sub
 
     Private Sub opt_ProtocolHexMode_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles opt_ProtocolHexMode.CheckedChanged
-        Opt_ProtocolMode = 0
+        Opt_ProtocolMode = OPT_PROTOCOL_MODE.HEX_MODE
     End Sub
 
 
     Private Sub opt_ProtocolTextMode_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles opt_ProtocolTextMode.CheckedChanged
-        Opt_ProtocolMode = 1
+        Opt_ProtocolMode = OPT_PROTOCOL_MODE.TEXT_MODE
     End Sub
 
 

@@ -141,7 +141,7 @@ Partial Public Class Form1
         CalcCRC16(g_LoaderDataBuffer, g_LoaderEndAddr, pbDest, pnSize)
         Array.Copy(pbDest, 0, g_SendBuffer, g_ParamOffset + If(g_DevType = DEV_TYPE.PELRETIA_C1, 3, 2), pnSize)
 
-        FillSendBuf(g_SendBuffer, &H67, pnSize + If(g_DevType = DEV_TYPE.PELRETIA_C1, 3, 2), address)
+        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_CHECK, pnSize + If(g_DevType = DEV_TYPE.PELRETIA_C1, 3, 2), address)
 
         If g_DevType = DEV_TYPE.PELRETIA_C1 Then
             ' This is the index of the status byte in the reply. PELRETIA_C1 frames carry a two-byte
@@ -155,9 +155,9 @@ Partial Public Class Form1
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
             ' The send length is read back from the header FillSendBuf wrote: bytes 2 and 3
             ' big-endian for PELRETIA_C1, byte 2 otherwise.
-            checklen = CType(g_SendBuffer(2) * 256 + g_SendBuffer(3), UInt16)
+            checklen = CType(g_SendBuffer(FMT_C1.LEN_H) * 256 + g_SendBuffer(FMT_C1.LEN_L), UInt16)
         Else
-            checklen = CType(g_SendBuffer(2), UInt16)
+            checklen = CType(g_SendBuffer(FMT.LEN), UInt16)
         End If
 
         If WriteToDevice(g_SendBuffer, checklen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout) = True Then
@@ -211,9 +211,9 @@ Partial Public Class Form1
             CalcCRC16(g_LoaderDataBuffer, g_LoaderEndAddr, pbDest, pnSize)
             Array.Copy(pbDest, 0, g_SendBuffer, g_ParamOffset + 3, pnSize)
 
-            FillSendBuf(g_SendBuffer, &H67, pnSize + 3, 0)
+            FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_CHECK, pnSize + 3, 0)
 
-            checklen = CType(g_SendBuffer(2) * 256 + g_SendBuffer(3), UInt16)
+            checklen = CType(g_SendBuffer(FMT_C1.LEN_H) * 256 + g_SendBuffer(FMT_C1.LEN_L), UInt16)
         Else
             g_SendBuffer(g_ParamOffset) = g_LoaderEndAddr \ 256
             g_SendBuffer(g_ParamOffset + 1) = g_LoaderEndAddr Mod 256
@@ -222,9 +222,9 @@ Partial Public Class Form1
             CalcCRC16(g_LoaderDataBuffer, g_LoaderEndAddr, pbDest, pnSize)
             Array.Copy(pbDest, 0, g_SendBuffer, g_ParamOffset + 2, pnSize)
 
-            FillSendBuf(g_SendBuffer, &H67, pnSize + 2, 0)
+            FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_CHECK, pnSize + 2, 0)
 
-            checklen = g_SendBuffer(2)
+            checklen = g_SendBuffer(FMT.LEN)
         End If
 
         WriteToDevice(g_SendBuffer, checklen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, g_maxRetry, g_UpgradeTimerout)
@@ -300,7 +300,7 @@ Partial Public Class Form1
             fsHexFile = New FileStream(path, FileMode.Open, FileAccess.Read)
             ' Files over 2 MB are rejected. g_LoaderHexFileBuffer must hold at least the file
             ' length, or the Read throws and the load fails through the Catch.
-            If fsHexFile.Length > 2 * 1024 * 1024 Then
+            If fsHexFile.Length > LOADER_FILE_SIZE_MAX Then
                 fsHexFile.Close()
                 Return False
             Else
@@ -579,23 +579,21 @@ Partial Public Class Form1
         ElseIf src >= &H41 AndAlso src <= &H46 Then
             Return CByte(src - &H41 + &HA)
         ElseIf src >= &H61 AndAlso src <= &H66 Then
-            ' BOOT_TIMEROUT_MIN is 10, the value &HA gives in the uppercase branch, so changing
-            ' that constant changes lowercase hex parsing.
-            Return CByte(src - &H61 + BOOT_TIMEROUT_MIN)
+            Return CByte(src - &H61 + &HA)
         End If
         Return 0
     End Function
 
     Private Sub showItemStatus(ByVal rowIndex As Integer, ByVal status As String, ByVal clr As Color)
         ' Column 6 holds each device's status text.
-        DataGridView1.Rows(rowIndex).Cells(6).Value = status
-        DataGridView1.Rows(rowIndex).Cells(6).Style.ForeColor = clr
+        DataGridView1.Rows(rowIndex).Cells(COLS.STATUS).Value = status
+        DataGridView1.Rows(rowIndex).Cells(COLS.STATUS).Style.ForeColor = clr
     End Sub
 
     Private Sub showItemStatus(ByVal status As String, ByVal clr As Color)
         For Each row As DataGridViewRow In DataGridView1.Rows
-            row.Cells(6).Value = status
-            row.Cells(6).Style.ForeColor = clr
+            row.Cells(COLS.STATUS).Value = status
+            row.Cells(COLS.STATUS).Style.ForeColor = clr
         Next
     End Sub
 
@@ -643,12 +641,12 @@ Partial Public Class Form1
         If g_GroupAddrFlag = False Then
             If Chk_UpgradeAllSel.Checked Then
                 For Each row As DataGridViewRow In DataGridView1.Rows
-                    row.Cells(1).Value = True
+                    row.Cells(COLS.UPGRADE).Value = True
                 Next
                 g_SelectCount = DataGridView1.Rows.Count
             Else
                 For Each row As DataGridViewRow In DataGridView1.Rows
-                    row.Cells(1).Value = False
+                    row.Cells(COLS.UPGRADE).Value = False
                 Next
                 g_SelectCount = 0
             End If
@@ -659,16 +657,16 @@ Partial Public Class Form1
     Private Sub DataGridView1_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles DataGridView1.CellContentClick
         ' Exceptions from any of these actions end them with their message in the log.
         Try
-            If e.ColumnIndex = 7 Then
+            If e.ColumnIndex = COLS.READ_ALL_CHIP Then
                 ShowReadFlash(&H8000)
-            ElseIf e.ColumnIndex = 8 Then
-                ShowReadFlash(&H6800)
-            ElseIf e.ColumnIndex = 9 Then
+            ElseIf e.ColumnIndex = COLS.READ_APP Then
+                ShowReadFlash(BOOT_START_ADDR)
+            ElseIf e.ColumnIndex = COLS.READ_EEPROM Then
                 ShowReadEEPROM()
-            ElseIf e.ColumnIndex = 1 Then
+            ElseIf e.ColumnIndex = COLS.UPGRADE Then
                 ' EditedFormattedValue is read because a checkbox's Value is not yet committed
                 ' when CellContentClick fires.
-                If CBool(DataGridView1.Rows(e.RowIndex).Cells(1).EditedFormattedValue) Then
+                If CBool(DataGridView1.Rows(e.RowIndex).Cells(COLS.UPGRADE).EditedFormattedValue) Then
                     g_SelectCount += 1
                 Else
                     ' The count is only adjusted, never recomputed from the rows, so it is kept
@@ -688,7 +686,7 @@ Partial Public Class Form1
     Private Sub ShowReadEEPROM()
         Dim WinShowEEP As New ReadFlash
         Dim SelectIndex As UInt16 = DataGridView1.CurrentCell.RowIndex
-        Dim UpgradeAddr As Byte = DataGridView1.Rows(SelectIndex).Cells(2).Value
+        Dim UpgradeAddr As Byte = DataGridView1.Rows(SelectIndex).Cells(COLS.ADDR).Value
         Dim id As String
         Dim hd As String
         Dim fm As String
@@ -698,7 +696,7 @@ Partial Public Class Form1
         ' the cycle.
         If g_ReadEepBtnPressCnt = 0 Then
             g_ReadEepBtnPressCnt = 1
-            DataGridView1.Rows(SelectIndex).Cells(9).Value = "正在同步"
+            DataGridView1.Rows(SelectIndex).Cells(COLS.READ_EEPROM).Value = "正在同步"
             ' The loop ends only when another click, handled re-entrantly through DoEvents, moves
             ' the counter past 1.
             While (g_ReadEepBtnPressCnt = 1)
@@ -708,11 +706,11 @@ Partial Public Class Form1
                     ' returns to the chosen baud rate.
                     SetPortBaud(2400)
                 Else
-                    SetPortBaud(512000)
+                    SetPortBaud(HANDSHAKE_BAUD)
                 End If
                 RichTextBox_Show("发送Boot搜索命令", COLOR_ERROR)
                 If SearchDeviceCmd(UpgradeAddr, id, hd, fm, 0, SEARCH_TIMEROUT) Then
-                    DataGridView1.Rows(SelectIndex).Cells(9).Value = "BOOT区"
+                    DataGridView1.Rows(SelectIndex).Cells(COLS.READ_EEPROM).Value = "BOOT区"
                 End If
                 SetPortBaud(Val(Cbo_Baud.Text))
                 RichTextBox_Show("发送APP跳转命令", COLOR_ERROR)
@@ -723,14 +721,14 @@ Partial Public Class Form1
             g_ReadEepBtnPressCnt = 2
             ' The cell text set by the first stage is the only record that the device reached the
             ' boot area.
-            If DataGridView1.Rows(SelectIndex).Cells(9).Value = "BOOT区" Then
-                DataGridView1.Rows(SelectIndex).Cells(9).Value = "正在读取"
+            If DataGridView1.Rows(SelectIndex).Cells(COLS.READ_EEPROM).Value = "BOOT区" Then
+                DataGridView1.Rows(SelectIndex).Cells(COLS.READ_EEPROM).Value = "正在读取"
                 WinShowEEP.Show()
                 SetStatus(WinShowEEP.ToolStripStatusLabel1, "读取EEPROM：正在读取地址" & UpgradeAddr, COLOR_MESSAGE)
                 If g_DevType <> DEV_TYPE.PELRETIA_C1 Then
                     SetPortBaud(2400)
                 Else
-                    SetPortBaud(512000)
+                    SetPortBaud(HANDSHAKE_BAUD)
                 End If
                 If SetParamCmd(UpgradeAddr, Val(Cbo_Baud.Text), Val(Tb_Timeout.Text)) Then
                     SetPortBaud(Val(Cbo_Baud.Text))
@@ -738,7 +736,7 @@ Partial Public Class Form1
                         If ReadEeprom(WinShowEEP, UpgradeAddr) Then
                             SetStatus(WinShowEEP.ToolStripStatusLabel1, "地址" & UpgradeAddr & "读取完成", COLOR_MESSAGE)
                             g_ReadEepBtnPressCnt = 0
-                            DataGridView1.Rows(SelectIndex).Cells(9).Value = "读取"
+                            DataGridView1.Rows(SelectIndex).Cells(COLS.READ_EEPROM).Value = "读取"
                         End If
                     End If
                 End If

@@ -6,7 +6,7 @@ Partial Public Class Form1
     '控件显示的数据格式
     '0,16进制
     '1,文本格式
-    Public Opt_ProtocolMode As Integer = 1
+    Public Opt_ProtocolMode As Integer = OPT_PROTOCOL_MODE.TEXT_MODE
     Public Property ERASE_CMD_TIMEROUT = 1000
     'Declare the RichTextBox Color used In Form
     Private COLOR_ERROR As Color = Color.Red
@@ -43,9 +43,9 @@ Partial Public Class Form1
 
     Private g_LoaderHexFile As HexFile
     '数据buffer
-    Private g_LoaderHexFileBuffer(&H1FFFFF) As Byte
+    Private g_LoaderHexFileBuffer(LOADER_FILE_SIZE_MAX - 1) As Byte
     Private g_LoaderHexFileLen As UInt32
-    Private g_LoaderDataBuffer(&H1FFFFF) As Byte
+    Private g_LoaderDataBuffer(LOADER_DATA_SIZE_MAX - 1) As Byte
     Private g_LoaderDataBufferLen As UInt32
 
     '表明读取按钮现在是第几个按下。
@@ -121,10 +121,10 @@ Partial Public Class Form1
 
         Opt_ProtocolMode = CInt(My.Settings.Opt_ProtocolMode)
 
-        If Opt_ProtocolMode = 0 Then
+        If Opt_ProtocolMode = OPT_PROTOCOL_MODE.HEX_MODE Then
             opt_ProtocolHexMode.Checked = True
         End If
-        If Opt_ProtocolMode = 1 Then
+        If Opt_ProtocolMode = OPT_PROTOCOL_MODE.TEXT_MODE Then
             opt_ProtocolTextMode.Checked = True
         End If
         Cbo_ProType.Text = "Customize Protocol"
@@ -461,7 +461,7 @@ Partial Public Class Form1
             If g_DevType <> DEV_TYPE.PELRETIA_C1 Then
                 SetPortBaud(2400)
             Else
-                SetPortBaud(512000)
+                SetPortBaud(HANDSHAKE_BAUD)
             End If
             searchResult = SearchDeviceCmd(CByte(devAddr), devID, runType, devModel, g_maxRetry, SEARCH_TIMEROUT)
             If searchResult = False Then
@@ -475,7 +475,7 @@ Partial Public Class Form1
                 ' The scan revisits addresses after wrapping, so a device already listed by
                 ' address (column 2) is not added again.
                 For Each dgRow As DataGridViewRow In DataGridView1.Rows
-                    If dgRow.Cells(2).Value = devAddr Then
+                    If dgRow.Cells(COLS.ADDR).Value = devAddr Then
                         isDevFound = True
                         Exit For
                     End If
@@ -672,43 +672,43 @@ Partial Public Class Form1
         Dim groupAddr As Byte() = New Byte(3) {}
         Dim sendLen As UInt16 = 0
         If g_DevType = DEV_TYPE.PELRETIA_C1 Then
-            sendBuf(1) = cmd
+            sendBuf(FMT_C1.CMD) = cmd
             ' This length is big-endian over two bytes: header offset plus parameters. For a
             ' 0x800-byte data block it is 6 + 0x803 = 0x809, sent as 08 09.
-            sendBuf(2) = CByte((g_ParamOffset + paramLen) \ 256)
-            sendBuf(3) = CByte((g_ParamOffset + paramLen) Mod 256)
-            sendBuf(4) = &H0
-            sendBuf(0) = CByte(g_SendSn And 63)
+            sendBuf(FMT_C1.LEN_H) = CByte((g_ParamOffset + paramLen) \ 256)
+            sendBuf(FMT_C1.LEN_L) = CByte((g_ParamOffset + paramLen) Mod 256)
+            sendBuf(FMT_C1.CHECK_SUM) = &H0
+            sendBuf(FMT_C1.SN) = CByte(g_SendSn And 63)
 
             If g_GroupAddrFlag Then
-                sendBuf(0) = sendBuf(0) Or &H80
+                sendBuf(FMT_C1.SN) = sendBuf(FMT_C1.SN) Or &H80
                 GetGroupAddr(groupAddr)
-                Array.Copy(groupAddr, 0, sendBuf, 5, 4)
+                Array.Copy(groupAddr, 0, sendBuf, FMT_C1.PARAM, 4)
             Else
-                sendBuf(5) = CByte(address)
+                sendBuf(FMT_C1.PARAM) = CByte(address)
             End If
 
-            sendLen = CUShort(sendBuf(2) * 256 + sendBuf(3))
-            sendBuf(4) = CalcCheckSum(sendBuf, sendLen)
+            sendLen = CUShort(sendBuf(FMT_C1.LEN_H) * 256 + sendBuf(FMT_C1.LEN_L))
+            sendBuf(FMT_C1.CHECK_SUM) = CalcCheckSum(sendBuf, sendLen)
         Else
-            sendBuf(1) = cmd
+            sendBuf(FMT.CMD) = cmd
             ' The length is a single byte, so offset plus parameter length must not exceed 255, or
             ' CByte throws. With group addressing that is 8 + 130 = 138.
-            sendBuf(2) = CByte(g_ParamOffset + paramLen)
-            sendBuf(3) = &H0
-            sendBuf(0) = CByte(g_SendSn And 63)
+            sendBuf(FMT.LEN) = CByte(g_ParamOffset + paramLen)
+            sendBuf(FMT.CHECK_SUM) = &H0
+            sendBuf(FMT.SN) = CByte(g_SendSn And 63)
 
             If g_GroupAddrFlag Then
-                sendBuf(0) = sendBuf(0) Or &H80
+                sendBuf(FMT.SN) = sendBuf(FMT.SN) Or &H80
                 GetGroupAddr(groupAddr)
-                Array.Copy(groupAddr, 0, sendBuf, 4, 4)
+                Array.Copy(groupAddr, 0, sendBuf, FMT.PARAM, 4)
             Else
-                sendBuf(4) = CByte(address)
+                sendBuf(FMT.PARAM) = CByte(address)
             End If
 
             ' Byte 3 was set to 0 just above, so the checksum slot adds nothing to its own sum.
             ' Byte 2 is both the frame length and the count of bytes summed.
-            sendBuf(3) = CalcCheckSum(sendBuf, sendBuf(2))
+            sendBuf(FMT.CHECK_SUM) = CalcCheckSum(sendBuf, sendBuf(FMT.LEN))
         End If
 
         ' The sequence number runs 1..63, then wraps to 0. Only the low 6 bits go on the wire,
@@ -737,11 +737,11 @@ Partial Public Class Form1
             End If
         End If
 
-        FillSendBuf(g_SendBuffer, &H62, 1, address)
+        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_ERASE_FLASH, 1, address)
         If g_DevType = DEV_TYPE.PELRETIA_C1 Then
-            sendLen = CUShort(g_SendBuffer(2) * 256 + g_SendBuffer(3))
+            sendLen = CUShort(g_SendBuffer(FMT_C1.LEN_H) * 256 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            sendLen = g_SendBuffer(2)
+            sendLen = g_SendBuffer(FMT.LEN)
         End If
 
         Return WriteToDevice(g_SendBuffer, sendLen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
@@ -770,11 +770,11 @@ Partial Public Class Form1
             Array.Copy(flashDataBuffer, bufferIndex, g_SendBuffer, g_ParamOffset + 2, g_Download_DataLenght_Pre_Package)
         End If
 
-        FillSendBuf(g_SendBuffer, &H60, g_Download_ParamLenght_Pre_Package, address)
+        FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_WRITE_FLASH, g_Download_ParamLenght_Pre_Package, address)
         If g_DevType = DEV_TYPE.PELRETIA_C1 Then
-            sendLen = CUShort(g_SendBuffer(2) * 256 + g_SendBuffer(3))
+            sendLen = CUShort(g_SendBuffer(FMT_C1.LEN_H) * 256 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            sendLen = g_SendBuffer(2)
+            sendLen = g_SendBuffer(FMT.LEN)
         End If
 
         Return WriteToDevice(g_SendBuffer, sendLen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)

@@ -50,12 +50,12 @@ Partial Public Class Form1
                                 ' other types carry a one-byte length in byte 2. Bytes 2,3 =
                                 ' &H01,&H04 mean a 260-byte frame. The length counts the whole
                                 ' frame, and reading stops as soon as that many bytes are in.
-                                If 3 < recvCnt AndAlso recvCnt >= ((CInt(recvBuf(2) * 256) + recvBuf(3))) Then
+                                If 3 < recvCnt AndAlso recvCnt >= ((CInt(recvBuf(FMT_C1.LEN_H) * 256) + recvBuf(FMT_C1.LEN_L))) Then
                                     sendFlag = True
                                     Exit Do
                                 End If
                             Else
-                                If 2 < recvCnt AndAlso recvCnt >= recvBuf(2) Then
+                                If 2 < recvCnt AndAlso recvCnt >= recvBuf(FMT.LEN) Then
                                     sendFlag = True
                                     Exit Do
                                 End If
@@ -72,17 +72,17 @@ Partial Public Class Form1
                             ' (byte 4 for other types) must also echo the same byte of the
                             ' request, and CalcCheckSum over the whole reply must return 0. Extra
                             ' trailing bytes therefore fail the length test.
-                            If (recvBuf(1) = (sendBuf(1) + &H10)) AndAlso
-                                ((CInt(recvBuf(2) * 256) + recvBuf(3)) = recvCnt) AndAlso
-                                (recvBuf(5) = sendBuf(5)) AndAlso
+                            If (recvBuf(FMT.CMD) = (sendBuf(FMT.CMD) + LOADER_CMD_OFFSET)) AndAlso
+                                ((CInt(recvBuf(FMT_C1.LEN_H) * 256) + recvBuf(FMT_C1.LEN_L)) = recvCnt) AndAlso
+                                (recvBuf(FMT_C1.PARAM) = sendBuf(FMT_C1.PARAM)) AndAlso
                                 CalcCheckSum(recvBuf, recvCnt) = &H0 Then
                                 recvLen = recvCnt
                                 retFlag = True
                             End If
                         Else
-                            If (recvBuf(1) = (sendBuf(1) + &H10)) AndAlso
-                                (recvBuf(2) = recvCnt) AndAlso
-                                (recvBuf(4) = sendBuf(4)) AndAlso
+                            If (recvBuf(FMT.CMD) = (sendBuf(FMT.CMD) + LOADER_CMD_OFFSET)) AndAlso
+                                (recvBuf(FMT.LEN) = recvCnt) AndAlso
+                                (recvBuf(FMT.PARAM) = sendBuf(FMT.PARAM)) AndAlso
                                 CalcCheckSum(recvBuf, recvCnt) = &H0 Then
                                 recvLen = recvCnt
                                 retFlag = True
@@ -388,7 +388,7 @@ Partial Public Class Form1
                     If (g_DevType <> DEV_TYPE.PELRETIA_C1) Then
                         SetPortBaud(2400)
                     Else
-                        SetPortBaud(512000)
+                        SetPortBaud(HANDSHAKE_BAUD)
                     End If
                     RichTextBox_Show("Handshak in bootloader", COLOR_ERROR)
                     SearchDeviceCmd(0, SEARCH_TIMEROUT)
@@ -401,7 +401,7 @@ Partial Public Class Form1
                 If (g_DevType <> DEV_TYPE.PELRETIA_C1) Then
                     SetPortBaud(2400)
                 Else
-                    SetPortBaud(512000)
+                    SetPortBaud(HANDSHAKE_BAUD)
                 End If
                 RichTextBox_Show("Set Parameter", COLOR_ERROR)
                 ' Parameters are sent at the boot rate, and the bus moves to the chosen rate right
@@ -535,7 +535,7 @@ Partial Public Class Form1
                 For Each row In DataGridView1.Rows
                     ' Clears the status column so results from an earlier run are not mixed with
                     ' this one.
-                    row.Cells(6).Value = ""
+                    row.Cells(COLS.STATUS).Value = ""
                 Next
 
                 For Each row In DataGridView1.Rows
@@ -559,7 +559,7 @@ Partial Public Class Form1
                         Exit Sub
                     End If
                     '判断复选框是否选择
-                    If CBool(row.Cells(1).Value) = True Then
+                    If CBool(row.Cells(COLS.UPGRADE).Value) = True Then
                         UpdateRowItemInfo(row, itemInfo)
                         state = False
                         addr = itemInfo.address
@@ -575,7 +575,7 @@ Partial Public Class Form1
                             If (g_DevType <> DEV_TYPE.PELRETIA_C1) Then
                                 SetPortBaud(2400)
                             Else
-                                SetPortBaud(512000)
+                                SetPortBaud(HANDSHAKE_BAUD)
                             End If
                             ' The device is first looked for in the bootloader at the boot rate,
                             ' which finds one left there by an earlier attempt. Only if that fails
@@ -591,10 +591,10 @@ Partial Public Class Form1
                                 RichTextBox1.AppendText(vbNewLine & "行号：" & j & "握手成功!" & vbNewLine)
                                 RichTextBox1.AppendText(vbNewLine & "行号：" & j & "开始跳转到Bootloader!" & vbNewLine)
                                 Do
-                                    row.Cells(5).Value = runType
+                                    row.Cells(COLS.RUN_FLAG).Value = runType
                                     ' Only a device reporting "APP" is sent the jump command. Any
                                     ' other run type is treated as already in the bootloader.
-                                    If (row.Cells(5).Value = "APP") Then
+                                    If (row.Cells(COLS.RUN_FLAG).Value = "APP") Then
                                         SetPortBaud(Val(Cbo_Baud.Text))
                                         SetStatus("DevAdd: " & addr & ", Jump to Bootloader", COLOR_MESSAGE)
                                         If (AllAppJumpCmd(addr, g_maxRetry, g_UpgradeTimerout)) Then
@@ -604,7 +604,7 @@ Partial Public Class Form1
                                             If (g_DevType <> DEV_TYPE.PELRETIA_C1) Then
                                                 SetPortBaud(2400)
                                             Else
-                                                SetPortBaud(512000)
+                                                SetPortBaud(HANDSHAKE_BAUD)
                                             End If
                                             If (SearchDeviceCmd(addr, devId, runType, retryMsg, g_maxRetry, g_UpgradeTimerout)) Then
                                                 syncFlag = True
@@ -726,14 +726,14 @@ Partial Public Class Form1
 
     '更新网格单行数据
     Private Sub UpdateRowItemInfo(ByVal pRow As DataGridViewRow, ByRef itemInfo As ROW_ITEM_INFO)
-        itemInfo.index = CInt(pRow.Cells(0).Value)
-        itemInfo.upgradeCheck = CBool(pRow.Cells(1).Value)
-        itemInfo.address = CInt(pRow.Cells(2).Value)
-        itemInfo.devId = CStr(pRow.Cells(4).Value)
-        itemInfo.runType = CStr(pRow.Cells(5).Value)
-        itemInfo.status = CStr(pRow.Cells(6).Value)
-        itemInfo.btnAllChip = CStr(pRow.Cells(7).Value)
-        itemInfo.btnEEP = CStr(pRow.Cells(9).Value)
+        itemInfo.index = CInt(pRow.Cells(COLS.INDEX).Value)
+        itemInfo.upgradeCheck = CBool(pRow.Cells(COLS.UPGRADE).Value)
+        itemInfo.address = CInt(pRow.Cells(COLS.ADDR).Value)
+        itemInfo.devId = CStr(pRow.Cells(COLS.DEVID).Value)
+        itemInfo.runType = CStr(pRow.Cells(COLS.RUN_FLAG).Value)
+        itemInfo.status = CStr(pRow.Cells(COLS.STATUS).Value)
+        itemInfo.btnAllChip = CStr(pRow.Cells(COLS.READ_ALL_CHIP).Value)
+        itemInfo.btnEEP = CStr(pRow.Cells(COLS.READ_EEPROM).Value)
     End Sub
 #End Region
 End Class

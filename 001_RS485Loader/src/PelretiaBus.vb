@@ -6,8 +6,8 @@ Public Class PelretiaBus
     ''' <summary>
     ''' A reply carries the sent command plus this offset, so 0xC0 is answered by 0xD0.
     ''' </summary>
-    CONST LOADER_CMD_OFFSET As Integer = 16
-    CONST LOADER_PKT_LEN As Integer = 512
+    Const LOADER_CMD_OFFSET As Integer = 16
+    Const LOADER_PKT_LEN As Integer = 512
     Private RichTextBox1 As RichTextBox
     Public Enum DEV_TYPE
         NANO_485
@@ -60,11 +60,11 @@ Public Class PelretiaBus
         FillSendBuf(devType, g_SendBuffer, CMD.LOADER_CMD_SEARCH, 0, address, groupFlag)
         If WriteToDevice(devType, port, g_SendBuffer, g_SendBuffer(FMT.LEN), g_RecvBuffer, g_RecvLen, groupFlag, maxRetry, timeout) Then
             ' Bytes 7 to 10 are the four-byte ID, shown as space-separated hex pairs.
-            devId = Hex(g_RecvBuffer(7)).PadLeft(2, "0") + " " + Hex(g_RecvBuffer(8)).PadLeft(2, "0") + " " + Hex(g_RecvBuffer(9)).PadLeft(2, "0") + " " + Hex(g_RecvBuffer(10)).PadLeft(2, "0")
+            devId = Hex(g_RecvBuffer(FMT.PARAM)).PadLeft(2, "0") + " " + Hex(g_RecvBuffer(FMT.PARAM + 1)).PadLeft(2, "0") + " " + Hex(g_RecvBuffer(FMT.PARAM + 2)).PadLeft(2, "0") + " " + Hex(g_RecvBuffer(FMT.PARAM + 3)).PadLeft(2, "0")
             bootFlag = "APP"
             ' The model text follows the ID, so a 20-byte reply gives 20 - 11 = 9 characters. Max
             ' keeps a short reply from giving a negative count.
-            devModel = System.Text.Encoding.ASCII.GetString(g_RecvBuffer, 11, Math.Max(0, CInt(g_RecvLen) - 7 - 4))
+            devModel = System.Text.Encoding.ASCII.GetString(g_RecvBuffer, FMT.PARAM + 4, Math.Max(0, CInt(g_RecvLen) - FMT.PARAM - 4))
             Return True
         Else
             Return False
@@ -130,7 +130,7 @@ Public Class PelretiaBus
 
                             ' The LEN byte sits at offset 4, so the expected length is known only
                             ' after 5 bytes have arrived.
-                            If recvTotalLen > 4 Then
+                            If recvTotalLen > FMT.LEN Then
                                 If recvTotalLen >= recvBuf(FMT.LEN) Then
                                     uartSend = True
                                     Exit Do
@@ -192,7 +192,7 @@ Public Class PelretiaBus
             sendBuf(FMT.ADD_TO) = address
         End If
 
-        sendBuf(FMT.LEN) = &H7 + paramLen
+        sendBuf(FMT.LEN) = FMT.PARAM + paramLen
         ' CHECK must be zero while summing, so the stored value makes the whole frame sum to 0xFF.
         ' For example, a sum of 0x3A gives CHECK 0xC5, and re-checking a correct frame gives 0.
         sendBuf(FMT.CHECK) = &H0
