@@ -79,16 +79,16 @@ Partial Public Class Form1
 
         FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_READ_FLASH, If(g_DevType = DEV_TYPE.PELRETIA_C1, 5, 4), address)
 
-        Dim destAddr As UInt16 = 0
+        Dim sendLen As UInt16 = 0
 
         ' C1 frames hold the destination address big-endian in bytes 2 and 3; other types hold it
         ' in byte 2 only.
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
+            sendLen = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(FMT.LEN)
+            sendLen = g_SendBuffer(FMT.LEN)
         End If
-        Return WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, g_maxRetry, g_UpgradeTimerout)
+        Return WriteToDevice(g_SendBuffer, sendLen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, g_maxRetry, g_UpgradeTimerout)
     End Function
 
     Private Function ReadEEPROMCmd(ByVal address As Byte, ByVal eepAddr As UInt16, ByVal eepLen As UInt16) As Boolean
@@ -103,14 +103,14 @@ Partial Public Class Form1
 
         FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_READ_EEPROM, 4, address)
 
-        Dim destAddr As UInt16 = 0
+        Dim sendLen As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
+            sendLen = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(FMT.LEN)
+            sendLen = g_SendBuffer(FMT.LEN)
         End If
-        Return WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, g_maxRetry, g_UpgradeTimerout)
+        Return WriteToDevice(g_SendBuffer, sendLen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, g_maxRetry, g_UpgradeTimerout)
     End Function
 
     Private Function SearchDeviceCmd(ByVal address As Byte, _
@@ -120,7 +120,7 @@ Partial Public Class Form1
                                      ByVal maxRetry As Integer, _
                                      ByVal timeout As Integer) As Boolean
         Dim retModelNameLen As Short
-        Dim destAddr As UInt16 = 0
+        Dim sendLen As UInt16 = 0
 
         Array.Clear(g_SendBuffer, 0, g_SendBuffer.Length)
         Array.Clear(g_RecvBuffer, 0, g_RecvBuffer.Length)
@@ -138,12 +138,12 @@ Partial Public Class Form1
 
         FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_SEARCH, 2, address)
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
+            sendLen = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(FMT.LEN)
+            sendLen = g_SendBuffer(FMT.LEN)
         End If
 
-        If WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout) Then
+        If WriteToDevice(g_SendBuffer, sendLen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout) Then
             ' C1 replies carry the 4-byte ID one byte later (6..9) than other types (5..8).
             If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
                 devId = g_RecvBuffer(6).ToString("X02") + " " + _
@@ -329,11 +329,11 @@ Partial Public Class Form1
                                          Optional ByVal timeout As Integer = 100) As Boolean
 
         ' This call fills g_SendBuffer and clears g_RecvBuffer, so it must run before the send.
-        Dim searchAckTmp As UInt16 = TextStringToByteArray(tb_CustomeProtocol_Serach.Text, address)
-        Dim modelLengthIndex As Integer = 0
+        Dim sendLen As UInt16 = TextStringToByteArray(tb_CustomeProtocol_Serach.Text, address)
+        Dim index As Integer = 0
 
 
-        If WriteToDevice_ByCustomProtocol(g_SendBuffer, searchAckTmp, _
+        If WriteToDevice_ByCustomProtocol(g_SendBuffer, sendLen, _
                             g_RecvBuffer, g_RecvLen, _
                             g_GroupAddrFlag, maxRetry, timeout) Then
 
@@ -344,8 +344,8 @@ Partial Public Class Form1
             ' The reply must start with the same g_CustomProtocolPacketLen bytes that were sent;
             ' the rest is read as the model name in ASCII.
             If (g_RcvedPackageLen >= g_CustomProtocolPacketLen) And (g_CustomProtocolPacketLen >= 1) Then
-                For modelLengthIndex = 0 To g_CustomProtocolPacketLen - 1
-                    If g_RecvBuffer(modelLengthIndex) <> g_SendBuffer(modelLengthIndex) Then
+                For index = 0 To g_CustomProtocolPacketLen - 1
+                    If g_RecvBuffer(index) <> g_SendBuffer(index) Then
 
                         devModel = ""
                         Return False
@@ -371,18 +371,18 @@ Partial Public Class Form1
                                         Optional ByVal maxRetry As Integer = 3, _
                                         Optional ByVal timeout As Integer = 100) As Boolean
         Dim retModelNameLen As Short
-        Dim destAddr As UInt16 = 0
+        Dim sendLen As UInt16 = 0
 
         Array.Clear(g_SendBuffer, 0, g_SendBuffer.Length)
         Array.Clear(g_RecvBuffer, 0, g_RecvBuffer.Length)
 
         FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_APP_SEARCH, 0, address)
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
+            sendLen = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(FMT.LEN)
+            sendLen = g_SendBuffer(FMT.LEN)
         End If
-        If WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout) Then
+        If WriteToDevice(g_SendBuffer, sendLen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout) Then
 
             devId = g_RecvBuffer(g_ParamOffset).ToString("X02") + " " + _
             g_RecvBuffer(g_ParamOffset + 1).ToString("X02") + " " + _
@@ -450,14 +450,14 @@ Partial Public Class Form1
         Array.Clear(g_SendBuffer, 0, g_SendBuffer.Length)
         Array.Clear(g_RecvBuffer, 0, g_RecvBuffer.Length)
 
-        Dim destAddr As UInt16 = 0
+        Dim sendLen As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
+            sendLen = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(FMT.LEN)
+            sendLen = g_SendBuffer(FMT.LEN)
         End If
-        Return WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
+        Return WriteToDevice(g_SendBuffer, sendLen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
 
     End Function
 
@@ -470,14 +470,14 @@ Partial Public Class Form1
 
         FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_APP_JUMP, 0, address)
 
-        Dim destAddr As UInt16 = 0
+        Dim sendLen As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
+            sendLen = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(FMT.LEN)
+            sendLen = g_SendBuffer(FMT.LEN)
         End If
-        Return WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
+        Return WriteToDevice(g_SendBuffer, sendLen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
 
     End Function
 
@@ -498,14 +498,14 @@ Partial Public Class Form1
         g_SendBuffer(g_ParamOffset + 1) = CByte(interval Mod &H100)
 
         FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_SEARCH, 2, 0)
-        Dim destAddr As UInt16 = 0
+        Dim sendLen As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
+            sendLen = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(FMT.LEN)
+            sendLen = g_SendBuffer(FMT.LEN)
         End If
-        WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
+        WriteToDevice(g_SendBuffer, sendLen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
     End Sub
 
     Private Function SetParamCmd(ByVal address As Byte, _
@@ -525,14 +525,14 @@ Partial Public Class Form1
         g_SendBuffer(g_ParamOffset + 4) = g_DevType
 
         FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_SET_PARAM, 5, address)
-        Dim destAddr As UInt16 = 0
+        Dim sendLen As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
+            sendLen = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(FMT.LEN)
+            sendLen = g_SendBuffer(FMT.LEN)
         End If
-        Return WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, g_maxRetry, g_UpgradeTimerout)
+        Return WriteToDevice(g_SendBuffer, sendLen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, g_maxRetry, g_UpgradeTimerout)
     End Function
 
 
@@ -553,14 +553,14 @@ Partial Public Class Form1
         g_SendBuffer(g_ParamOffset + 4) = g_DevType
 
         FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_SET_PARAM, 5, 0)
-        Dim destAddr As UInt16 = 0
+        Dim sendLen As UInt16 = 0
 
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
+            sendLen = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(FMT.LEN)
+            sendLen = g_SendBuffer(FMT.LEN)
         End If
-        WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
+        WriteToDevice(g_SendBuffer, sendLen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
     End Sub
 
 
@@ -652,17 +652,17 @@ Partial Public Class Form1
     Private Function JumpToApp(ByVal address As Byte, _
                                ByVal maxRetry As Integer, _
                                ByVal timeout As Integer) As Boolean
-        Dim destAddr As UInt16 = 0
+        Dim sendLen As UInt16 = 0
         Array.Clear(g_SendBuffer, 0, g_SendBuffer.Length)
         Array.Clear(g_RecvBuffer, 0, g_RecvBuffer.Length)
 
         FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_JUMP_TO_APP, 0, address)
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
+            sendLen = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(FMT.LEN)
+            sendLen = g_SendBuffer(FMT.LEN)
         End If
-        Return WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
+        Return WriteToDevice(g_SendBuffer, sendLen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout)
     End Function
 
 
@@ -670,17 +670,17 @@ Partial Public Class Form1
     ''' Sends to address 0 and discards the result; any reply is left in g_RecvBuffer and g_RecvLen.
     ''' </summary>
     Private Sub JumpToApp()
-        Dim destAddr As UInt16 = 0
+        Dim sendLen As UInt16 = 0
         Array.Clear(g_SendBuffer, 0, g_SendBuffer.Length)
         Array.Clear(g_RecvBuffer, 0, g_RecvBuffer.Length)
 
         FillSendBuf(g_SendBuffer, CMD.LOADER_CMD_JUMP_TO_APP, 0, 0)
         If (g_DevType = DEV_TYPE.PELRETIA_C1) Then
-            destAddr = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
+            sendLen = CUShort(g_SendBuffer(FMT_C1.LEN_H) * &H100 + g_SendBuffer(FMT_C1.LEN_L))
         Else
-            destAddr = g_SendBuffer(FMT.LEN)
+            sendLen = g_SendBuffer(FMT.LEN)
         End If
-        WriteToDevice(g_SendBuffer, destAddr, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, g_maxRetry, g_UpgradeTimerout)
+        WriteToDevice(g_SendBuffer, sendLen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, g_maxRetry, g_UpgradeTimerout)
     End Sub
     Private Function WriteToDevice_ByCustomProtocol(ByVal sendBuf() As Byte, _
             ByVal sendLen As UInt16, ByRef recvBuf() As Byte, _

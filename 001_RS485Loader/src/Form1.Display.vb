@@ -11,9 +11,9 @@ Partial Public Class Form1
         Dim CurrentColumnNumb As UInt16
         Dim CurrentAddr As Byte
 
-        Dim SearchloaderCkDataA As String = ""
-        Dim SearchloaderCkDataB As String = ""
-        Dim SearchHexfileCkDataA As String = ""
+        Dim devId As String = ""
+        Dim runType As String = ""
+        Dim devModel As String = ""
 
         CurrentRowNumb = Me.DataGridView1.CurrentCell.RowIndex
         CurrentColumnNumb = Me.DataGridView1.CurrentCell.ColumnIndex
@@ -37,13 +37,13 @@ Partial Public Class Form1
                 End If
 
                 RichTextBox_Show("发送Boot搜索命令", COLOR_ERROR)
-                If SearchDeviceCmd(CurrentAddr, SearchloaderCkDataA, SearchloaderCkDataB, SearchHexfileCkDataA, 0, SEARCH_TIMEROUT) Then
+                If SearchDeviceCmd(CurrentAddr, devId, runType, devModel, 0, SEARCH_TIMEROUT) Then
                     DataGridView1.Rows(CurrentRowNumb).Cells(CurrentColumnNumb).Value = "BOOT区"
                 End If
 
                 ' The search goes out at the bootstrap baud, but the jump command uses the
                 ' configured baud. The port is switched between the two every pass.
-                Call SetPortBaud(Val(Me.Cbo_Baud.Text))  '标准模式
+                SetPortBaud(Val(Me.Cbo_Baud.Text))  '标准模式
                 RichTextBox_Show("发送APP跳转命令", COLOR_ERROR)
                 AllAppJumpCmd(CurrentAddr, 0, SEARCH_TIMEROUT)
                 ' Without DoEvents the second press could never be handled, and the sync loop
@@ -73,7 +73,7 @@ Partial Public Class Form1
                 ' them.
                 If SetParamCmd(CurrentAddr, Val(Me.Cbo_Baud.Text), Val(Me.Tb_Timeout.Text)) Then
                     SetPortBaud(Val(Me.Cbo_Baud.Text))
-                    If SearchDeviceCmd(CurrentAddr, SearchloaderCkDataA, SearchloaderCkDataB, SearchHexfileCkDataA, g_maxRetry, g_UpgradeTimerout) Then
+                    If SearchDeviceCmd(CurrentAddr, devId, runType, devModel, g_maxRetry, g_UpgradeTimerout) Then
                         If ReadFlash(sub_Form_ReadBootFirmware, CurrentAddr, endAddr) = True Then
                             SetStatus(sub_Form_ReadBootFirmware.ToolStripStatusLabel1, "地址" & CStr(CurrentAddr) & "读取完成", COLOR_MESSAGE)
                             ' The counter returns to 0 only on a full read. On any failure it
@@ -108,9 +108,9 @@ Partial Public Class Form1
                                             stamp.Second.ToString.PadLeft(2, "0"), stamp.Millisecond.ToString.PadLeft(3, "0"))
 
             onestr = onestr & "] ["
-            Dim X As TimeSpan = Now - g_RichTextBoxLastTick
+            Dim elapsed As TimeSpan = Now - g_RichTextBoxLastTick
             ' PadLeft only widens; longer values, including fractional milliseconds, are not cut.
-            onestr = onestr & X.TotalMilliseconds.ToString.PadLeft(5, " ")
+            onestr = onestr & elapsed.TotalMilliseconds.ToString.PadLeft(5, " ")
             onestr = onestr & "]"
             RichTextBox1.AppendText(onestr)
 
@@ -189,7 +189,7 @@ Partial Public Class Form1
         Dim tempBuf4(3) As Byte
         Dim StartAdd As UInt16
         Dim StartAdd_Str As UInt16
-        Dim data_len As Byte
+        Dim recordType As Byte
         Dim HexDataStr(509) As Byte
         Dim HexDataHex(254) As Byte
         Dim check As Byte
@@ -199,7 +199,7 @@ Partial Public Class Form1
         Dim CheckDataHex(259) As Byte
         Dim CheckDataStr_Len As UInt16
 
-        Dim g_tempBuf1(1023999) As Byte
+        Dim fileBuffer(1023999) As Byte
         Dim totalLen As UInt32
         Dim ASC_Buf(15) As Byte
 
@@ -209,8 +209,8 @@ Partial Public Class Form1
             Dim fs As New IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read)
             ' Files over 1,024,000 bytes are not read, and no message is shown. totalLen stays 0
             ' and the grid stays empty.
-            If fs.Length <= g_tempBuf1.Length Then
-                fs.Read(g_tempBuf1, 0, fs.Length)
+            If fs.Length <= fileBuffer.Length Then
+                fs.Read(fileBuffer, 0, fs.Length)
                 totalLen = fs.Length
             End If
             fs.Close()
@@ -219,27 +219,27 @@ Partial Public Class Form1
         End Try
 
         For i = 0 To totalLen
-            If g_tempBuf1(i) = &H3A Then
+            If fileBuffer(i) = &H3A Then
                 '找到了一个开始的头
-                DataLen = StrToHex(g_tempBuf1(i + 1)) * 16 + StrToHex(g_tempBuf1(i + 2))
+                DataLen = StrToHex(fileBuffer(i + 1)) * 16 + StrToHex(fileBuffer(i + 2))
                 If DataLen = 0 Then
                     Continue For
                 End If
-                Array.Copy(g_tempBuf1, i + 3, tempBuf4, 0, 4)
+                Array.Copy(fileBuffer, i + 3, tempBuf4, 0, 4)
                 StrToHex(StartAdd, tempBuf4)
 
                 ' Only the low digit of the record type is read. Any type other than data ends the
                 ' whole scan, so records after the first non-data record are not shown.
                 ' Zero-length records are skipped before this check.
-                data_len = StrToHex(g_tempBuf1(i + 8))
+                recordType = StrToHex(fileBuffer(i + 8))
 
                 Array.Clear(HexDataStr, 0, 510)
                 Array.Clear(HexDataHex, 0, 255)
                 ' The buffers hold the largest record, 255 data bytes.
-                Array.Copy(g_tempBuf1, i + 9, HexDataStr, 0, DataLen * 2)
+                Array.Copy(fileBuffer, i + 9, HexDataStr, 0, DataLen * 2)
                 StrToHex(HexDataHex, HexDataStr, DataLen)
 
-                check = StrToHex(g_tempBuf1(i + 9 + DataLen * 2)) * 16 + StrToHex(g_tempBuf1(i + 10 + DataLen * 2))
+                check = StrToHex(fileBuffer(i + 9 + DataLen * 2)) * 16 + StrToHex(fileBuffer(i + 10 + DataLen * 2))
 
                 Array.Clear(AscDataStr, 0, 520)
                 Array.Clear(CheckDataHex, 0, 260)
@@ -247,10 +247,10 @@ Partial Public Class Form1
                 ' 5 bytes. For example, DataLen 16 gives 42 characters and 21 bytes, and a valid
                 ' record sums to 0 modulo 256.
                 CheckDataStr_Len = DataLen * 2 + 10
-                Array.Copy(g_tempBuf1, i + 1, AscDataStr, 0, CheckDataStr_Len)
+                Array.Copy(fileBuffer, i + 1, AscDataStr, 0, CheckDataStr_Len)
                 StrToHex(CheckDataHex, AscDataStr, CheckDataStr_Len / 2)
                 If HexCalcCheckSum(CheckDataHex, CheckDataStr_Len / 2) = 0 Then
-                    If data_len Then
+                    If recordType Then
                         '一行数据包含了多项
                         Exit For
                     End If
@@ -329,16 +329,13 @@ Partial Public Class Form1
     End Sub
 
     Private Sub btn_Reload_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btn_Reload.Click
-        Dim ts As Boolean
+        Dim loaded As Boolean
         Dim checksum(3) As Byte
         Dim str1 As String = ""
-        Dim tempCRC1 As UInt32 = 0
-        Dim tempCRC2 As UInt32 = 1
-        Dim PartofName As String = ""
         Dim tmpFileLen As UInt32
-        ts = LoadDataFromFile(Me.Tb_HexFilePath.Text)
+        loaded = LoadDataFromFile(Me.Tb_HexFilePath.Text)
 
-        If ts = True Then
+        If loaded = True Then
             tmpFileLen = g_LoaderEndAddr - g_HexStartAdd_For_C1
             MsgBox("Hex 装载成功！" & vbCrLf & "起始偏移地址 ：" & CStr(g_HexStartAdd_For_C1) & vbCrLf & "    结束地址 ：" & CStr(g_LoaderEndAddr) & vbCrLf & "    文件长度 ：" & CStr(tmpFileLen) & vbCrLf)
             ' The checksum is given g_LoaderEndAddr, not tmpFileLen. The displayed length excludes
@@ -445,9 +442,9 @@ Partial Public Class Form1
     End Sub
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
-        Dim ping1 As String
+        Dim sample As String
 
-        ping1 = "0C 21 00 00 DE 32 00 00 CE 32 00 00 84 21 00 00 " & _
+        sample = "0C 21 00 00 DE 32 00 00 CE 32 00 00 84 21 00 00 " & _
         "D6 32 00 00 94 32 00 00 84 21 00 00 C6 32 00 00" & _
         " BE 32 00 00 84 21 00 00 84 21 00 00 84 21 00 00" & _
         " 84 21 00 00 84 21 00 00 84 21 00 00 84 21 00 00" & _
@@ -480,27 +477,27 @@ Partial Public Class Form1
         " 40 3A 15 0C 00 25 17 6D 03 36 18 69 40 3C 10 0C" & _
         " 20 A5 00 2A 40 3A 0B 0C 00 25 17 6D 03 36 18 69 "
         Dim HexData1 As List(Of Byte)
-        HexData1 = StrToHexData(ping1)
-        Dim m_HexData1() As Byte = HexData1.ToArray()
-        Dim crc16_1(4096) As Byte
-        Dim crc16_h As UInt32
-        CalcCRC16(m_HexData1, m_HexData1.Length, crc16_1, crc16_h)
+        HexData1 = StrToHexData(sample)
+        Dim sampleData() As Byte = HexData1.ToArray()
+        Dim crc16Buf(4096) As Byte
+        Dim crc16Len As UInt32
+        CalcCRC16(sampleData, sampleData.Length, crc16Buf, crc16Len)
     End Sub
 
-    Function StrToHexData(ByVal HexFilePath As String) As List(Of Byte)
-        Dim ss As New List(Of Byte)
+    Function StrToHexData(ByVal hexString As String) As List(Of Byte)
+        Dim bytes As New List(Of Byte)
         ' Tokens must be separated by single spaces and be at least two characters long. Only the
         ' first two characters of each token are used. An empty token from a double space throws.
-        Dim ss2() As String = HexFilePath.Trim.Split(" ")
-        Dim iss As Integer
-        iss = 0
-        For Each HexFile As String In ss2
-            HexFile = HexFile.Trim
-            iss = HexStrToInt(HexFile(0)) * 16 + HexStrToInt(HexFile(1))
-            ss.Add(iss)
+        Dim tokens() As String = hexString.Trim.Split(" ")
+        Dim value As Integer
+        value = 0
+        For Each token As String In tokens
+            token = token.Trim
+            value = HexStrToInt(token(0)) * 16 + HexStrToInt(token(1))
+            bytes.Add(value)
         Next
 
-        Return ss
+        Return bytes
     End Function
 
     Function HexStrToInt(ByVal onestr As String) As Integer

@@ -10,16 +10,16 @@ Partial Public Class Form1
     Private Const BOOT_TIMEROUT_MIN As Integer = 10
 
     Private Function DownloadData(ByVal address As Byte) As Boolean
-        Dim brushValue As Byte
+        Dim progress As Byte
         Dim flashStartAddr As UInt32    'Flash的起始地址
-        Dim signalPoupIndex As UInt16
+        Dim packetIndex As UInt16
         Dim MaxFlashAddr As UInt32
         Dim BufferStartAddr As UInt32   '缓冲开始读地址
 
         flashStartAddr = g_HexStartAdd_For_C1
         BufferStartAddr = g_HexStartAdd_For_C1
         MaxFlashAddr = g_LoaderEndAddr
-        signalPoupIndex = 0
+        packetIndex = 0
 
         ' The flash address moves into the backup area while BufferStartAddr stays unshifted, so
         ' the same image bytes land at the offset location. No erase command is sent on this path.
@@ -32,22 +32,22 @@ Partial Public Class Form1
             ' At least one packet is sent even when the start is already at or past the end.
             Do
                 If WriteFlashCmd(address, flashStartAddr, g_LoaderDataBuffer, BufferStartAddr, g_maxRetry, g_UpgradeTimerout) Then
-                    signalPoupIndex = signalPoupIndex + 1
-                    RichTextBox1.AppendText(vbCrLf & "    --------- 写入备份Flash数据，包序号： " & signalPoupIndex & "写入地址：" & flashStartAddr & vbCrLf)
+                    packetIndex = packetIndex + 1
+                    RichTextBox1.AppendText(vbCrLf & "    --------- 写入备份Flash数据，包序号： " & packetIndex & "写入地址：" & flashStartAddr & vbCrLf)
                     flashStartAddr = flashStartAddr + g_Download_DataLenght_Pre_Package
                     BufferStartAddr = BufferStartAddr + g_Download_DataLenght_Pre_Package
 
                     ' Progress is the absolute flash address over the absolute end, so it does not
                     ' start at 0 when the image starts high. With start 0x8000 and end 0x10000,
                     ' one 128-byte packet gives 0x8080*100/0x10000 = 50.2, shown as 50.
-                    brushValue = CByte((CLng(flashStartAddr) * 100) / MaxFlashAddr)
+                    progress = CByte((CLng(flashStartAddr) * 100) / MaxFlashAddr)
                     ' The last packet can run past the end address, so the value can exceed 100
                     ' and is capped for the progress bar.
-                    If brushValue > 100 Then
-                        brushValue = 100
+                    If progress > 100 Then
+                        progress = 100
                     End If
 
-                    ToolStripProgressBar1.Value = brushValue
+                    ToolStripProgressBar1.Value = progress
 
                     ' Clearing g_UpgradeFlag stops the loop only after the current packet has been
                     ' written.
@@ -68,14 +68,14 @@ Partial Public Class Form1
                     ' The flash address doubles as the buffer index because g_LoaderDataBuffer
                     ' holds the image at its absolute addresses.
                     If WriteFlashCmd(address, flashStartAddr, g_LoaderDataBuffer, flashStartAddr, g_maxRetry, g_UpgradeTimerout) Then
-                        signalPoupIndex = signalPoupIndex + 1
-                        RichTextBox1.AppendText(vbCrLf & "    --------- 写入Flash数据，包序号： " & signalPoupIndex & vbCrLf)
+                        packetIndex = packetIndex + 1
+                        RichTextBox1.AppendText(vbCrLf & "    --------- 写入Flash数据，包序号： " & packetIndex & vbCrLf)
                         flashStartAddr = flashStartAddr + g_Download_DataLenght_Pre_Package
-                        brushValue = CByte((CLng(flashStartAddr) * 100) / MaxFlashAddr)
-                        If brushValue > 100 Then
-                            brushValue = 100
+                        progress = CByte((CLng(flashStartAddr) * 100) / MaxFlashAddr)
+                        If progress > 100 Then
+                            progress = 100
                         End If
-                        ToolStripProgressBar1.Value = brushValue
+                        ToolStripProgressBar1.Value = progress
                         If g_UpgradeFlag = False Then
                             Return False
                         End If
@@ -96,11 +96,11 @@ Partial Public Class Form1
     Private Function CheckCmd(ByVal address As Byte, ByVal maxRetry As Integer, ByVal timeout As Integer) As Boolean
         Dim pbDest(4096) As Byte
         Dim pnSize As UInt32
-        Dim respLen As UInt16   '响应长度
+        Dim statusIndex As UInt16
         Dim checklen As UInt16
         Dim testAddr As UInt32
 
-        respLen = 0
+        statusIndex = 0
 
         ' Both buffers are zeroed so bytes from an earlier, longer command cannot appear in unused
         ' parameter positions or be read as this reply's status.
@@ -146,9 +146,9 @@ Partial Public Class Form1
         If g_DevType = DEV_TYPE.PELRETIA_C1 Then
             ' This is the index of the status byte in the reply. PELRETIA_C1 frames carry a two-byte
             ' length field, which moves it one place later.
-            respLen = 6
+            statusIndex = 6
         Else
-            respLen = 5 '响应固定的数据长度 e.g ACK地址+0x67+长度+数据(1)
+            statusIndex = 5 '响应固定的数据长度 e.g ACK地址+0x67+长度+数据(1)
         End If
 
         checklen = 0
@@ -163,7 +163,7 @@ Partial Public Class Form1
         If WriteToDevice(g_SendBuffer, checklen, g_RecvBuffer, g_RecvLen, g_GroupAddrFlag, maxRetry, timeout) = True Then
 
             '判断执行状态
-            If g_RecvBuffer(respLen) = 1 Then
+            If g_RecvBuffer(statusIndex) = 1 Then
                 ' Status 1 means the device's CRC matched; any other value is reported as a CRC
                 ' error.
                 Return True
@@ -236,14 +236,14 @@ Partial Public Class Form1
         ' bytes per packet regardless of g_Download_DataLenght_Pre_Package.
         Dim flashStartAddr As UInt16 '擦除Flash的起始地址
         Dim Rate As Byte    '进度
-        Dim EraseContinueExcCount As Byte '擦除命令连续次数
+        Dim address As Byte
         Dim EraseCount As Byte
 
         flashStartAddr = 0
 
         ' The erase is sent g_maxRetry + 1 times, with a full erase delay after each.
         For EraseCount = 0 To g_maxRetry
-            EraseFlashCmd(EraseContinueExcCount, 0, ERASE_CMD_TIMEROUT)
+            EraseFlashCmd(address, 0, ERASE_CMD_TIMEROUT)
 
             '擦除延时
             Delay(ERASE_CMD_TIMEROUT)
@@ -252,7 +252,7 @@ Partial Public Class Form1
 
         Do
 
-            WriteFlashCmd(EraseContinueExcCount, flashStartAddr, g_LoaderDataBuffer, flashStartAddr, g_maxRetry, g_UpgradeTimerout)
+            WriteFlashCmd(address, flashStartAddr, g_LoaderDataBuffer, flashStartAddr, g_maxRetry, g_UpgradeTimerout)
 
             flashStartAddr = flashStartAddr + 128
             Rate = (flashStartAddr * 100) / g_LoaderEndAddr
@@ -331,50 +331,44 @@ Partial Public Class Form1
         Dim i As UInt32
         Dim PackageCount As UInt32              '包计数
         Dim hexFileDataCount As UInt32
-        Dim CheckSumBuff As Byte()
+        Dim recordText As Byte()
         Dim checkSrcBuff As Byte()
         Dim checkDestBuff As Byte()
-        Dim respCheckSumBuff As Byte()          '数据校验源数据
+        Dim recordData As Byte()                '数据校验源数据
         Dim checSumRet As Boolean               '数据校验结果
         Dim AddrOffset As Integer               '记录偏移地址
-        Dim Indx As Integer                     '段基地址
-        Dim AddBaseTmp As Byte()
-        Dim AddTmp As UInt32
-
-
-        Dim i_end As UInt32
+        Dim baseAddr As Integer                 '段基地址
+        Dim offsetText As Byte()
+        Dim recordAddr As UInt32
 
         PackageCount = 0
         hexFileDataCount = 0
 
         ' Gaps between records stay 0xFF, the value erased flash reads as.
-        i_end = dataBuffer.Length - 1
-        For i = 0 To i_end
+        For i = 0 To dataBuffer.Length - 1
             dataBuffer(i) = 255
         Next
 
-        ReDim CheckSumBuff(509)
-        ReDim respCheckSumBuff(254)
+        ReDim recordText(509)
+        ReDim recordData(254)
         checSumRet = True
 
         AddrOffset = 0
-        Indx = 0
+        baseAddr = 0
         endAddr = 0
 
-        ReDim AddBaseTmp(3)
+        ReDim offsetText(3)
 
-        Dim i_end_1 As UInt32
-        i_end_1 = hexBuffer.Length - 1
-        For i = 0 To i_end_1
+        For i = 0 To hexBuffer.Length - 1
             If hexBuffer(i) = &H3A Then
                 PackageCount = PackageCount + 1
                 ' Records are ':' LL AAAA TT data CC in ASCII hex, and LL is the data byte count:
                 ' "10" gives 16.
-                Dim loopEnd As UInt32 = StrToHex(hexBuffer(i + 1)) * 16 + StrToHex(hexBuffer(i + 2))
+                Dim dataLen As UInt32 = StrToHex(hexBuffer(i + 1)) * 16 + StrToHex(hexBuffer(i + 2))
                 ' Zero-length records, such as the end-of-file record, skip the checksum test and
-                ' leave respCheckSumBuff as the previous record left it.
-                If loopEnd > &H0 Then
-                    Dim CheckSumCode As Byte = (StrToHex(hexBuffer(i + 9 + loopEnd * 2)) * 16 + StrToHex(hexBuffer(i + 10 + loopEnd * 2)))
+                ' leave recordData as the previous record left it.
+                If dataLen > &H0 Then
+                    Dim CheckSumCode As Byte = (StrToHex(hexBuffer(i + 9 + dataLen * 2)) * 16 + StrToHex(hexBuffer(i + 10 + dataLen * 2)))
 
                     ReDim checkSrcBuff(519)
                     ReDim checkDestBuff(259)
@@ -383,7 +377,7 @@ Partial Public Class Form1
                     ' Count, address, type, data and checksum fields take 5 + LL bytes, so 2*LL +
                     ' 10 characters. LL = 16 gives 42 characters and 21 bytes; the buffers hold the
                     ' largest record, LL = 255.
-                    Dim copyLen As UInt16 = loopEnd * 2 + 10
+                    Dim copyLen As UInt16 = dataLen * 2 + 10
                     Array.Copy(hexBuffer, i + 1, checkSrcBuff, 0, copyLen)
                     StrToHex(checkDestBuff, checkSrcBuff, CType(copyLen / 2, UInt16))
                     CheckSumCode = CalcCheckSum(checkDestBuff, CType(copyLen / 2, UInt16))
@@ -391,18 +385,18 @@ Partial Public Class Form1
                         Return False
                     End If
 
-                    Array.Clear(CheckSumBuff, 0, 510)
-                    Array.Clear(respCheckSumBuff, 0, 255)
-                    Array.Copy(hexBuffer, i + 9, CheckSumBuff, 0, loopEnd * 2)
-                    StrToHex(respCheckSumBuff, CheckSumBuff, CType(loopEnd, UInt16))
+                    Array.Clear(recordText, 0, 510)
+                    Array.Clear(recordData, 0, 255)
+                    Array.Copy(hexBuffer, i + 9, recordText, 0, dataLen * 2)
+                    StrToHex(recordData, recordText, CType(dataLen, UInt16))
                 End If
 
-                Array.Copy(hexBuffer, i + 3, AddBaseTmp, 0, 4)
-                StrToHex(AddrOffset, AddBaseTmp)
+                Array.Copy(hexBuffer, i + 3, offsetText, 0, 4)
+                StrToHex(AddrOffset, offsetText)
                 ' The absolute address is the type 04 base plus the record offset: after an 04
                 ' record with data 0001, offset 2000 gives 0x12000. That is also the index into
                 ' dataBuffer, so the buffer must span the highest absolute address.
-                AddTmp = Indx + AddrOffset
+                recordAddr = baseAddr + AddrOffset
                 ' Only the second type digit is read, so type "04" is taken from its "4". A
                 ' non-hex digit reads as 0 and is handled as a data record.
                 Select Case StrToHex(hexBuffer(i + 8))
@@ -413,13 +407,13 @@ Partial Public Class Form1
                         If hexFileDataCount = 1 Then
                             ' The first data record fixes the start address, so the
                             ' lowest-addressed record must come first.
-                            g_HexStartAdd_For_C1 = AddTmp
+                            g_HexStartAdd_For_C1 = recordAddr
                         End If
-                        Array.Copy(respCheckSumBuff, 0, dataBuffer, AddTmp, loopEnd)
+                        Array.Copy(recordData, 0, dataBuffer, recordAddr, dataLen)
                         ' endAddr follows the last data record, not the highest one, so records
                         ' must be in ascending address order for it to mark the image end.
-                        endAddr = AddTmp + loopEnd
-                        System.Console.WriteLine("包：" & hexFileDataCount.ToString & "地址：" & AddTmp & "  长度：" & loopEnd)
+                        endAddr = recordAddr + dataLen
+                        System.Console.WriteLine("包：" & hexFileDataCount.ToString & "地址：" & recordAddr & "  长度：" & dataLen)
                     Case &H1
                         '文件结束记录
                         If (0 = endAddr) Then
@@ -435,8 +429,8 @@ Partial Public Class Form1
                         '开始段地址记录
                     Case &H4
                         '扩展线性地址记录
-                        If (2 = loopEnd) Then
-                            Indx = (respCheckSumBuff(0) * 256 + respCheckSumBuff(1)) * (&H10000)
+                        If (2 = dataLen) Then
+                            baseAddr = (recordData(0) * 256 + recordData(1)) * (&H10000)
                         Else
                             Return False
                         End If
@@ -461,7 +455,7 @@ Partial Public Class Form1
         ' In the data buffer the layout is an 8-byte header at 0x90000, the 16-byte MD5 of the
         ' content right after it, and the content itself at 0x90200. Bytes between the MD5 and
         ' 0x90200 keep whatever the buffer already held.
-        appStartAddr = (&H90000)
+        appStartAddr = &H90000
         logicLen = fileLen
 
         If logicLen > &H6FFFF Then
@@ -470,10 +464,10 @@ Partial Public Class Form1
             g_HexStartAdd_For_C1 = appStartAddr
             ReDim logicParamBuffer(28)
 
-            logicParamBuffer(0) = CByte(&H1 And &HFF)
-            logicParamBuffer(1) = CByte(&H0 And &HFF)
-            logicParamBuffer(2) = CByte(&H6 And &HFF)
-            logicParamBuffer(3) = CByte(&HCC And &HFF)
+            logicParamBuffer(0) = &H1
+            logicParamBuffer(1) = &H0
+            logicParamBuffer(2) = &H6
+            logicParamBuffer(3) = &HCC
             '4字节长度
             logicParamBuffer(4) = CByte(logicLen And &HFF)
             logicParamBuffer(5) = CByte((logicLen >> 8) And &HFF)
@@ -687,9 +681,9 @@ Partial Public Class Form1
         Dim WinShowEEP As New ReadFlash
         Dim SelectIndex As UInt16 = DataGridView1.CurrentCell.RowIndex
         Dim UpgradeAddr As Byte = DataGridView1.Rows(SelectIndex).Cells(COLS.ADDR).Value
-        Dim id As String
-        Dim hd As String
-        Dim fm As String
+        Dim devId As String
+        Dim runType As String
+        Dim devModel As String
 
         ' Three clicks drive this. The first keeps searching for the boot area until the next
         ' click, the second reads EEPROM if the first marked the row "BOOT区", and the third resets
@@ -709,7 +703,7 @@ Partial Public Class Form1
                     SetPortBaud(HANDSHAKE_BAUD)
                 End If
                 RichTextBox_Show("发送Boot搜索命令", COLOR_ERROR)
-                If SearchDeviceCmd(UpgradeAddr, id, hd, fm, 0, SEARCH_TIMEROUT) Then
+                If SearchDeviceCmd(UpgradeAddr, devId, runType, devModel, 0, SEARCH_TIMEROUT) Then
                     DataGridView1.Rows(SelectIndex).Cells(COLS.READ_EEPROM).Value = "BOOT区"
                 End If
                 SetPortBaud(Val(Cbo_Baud.Text))
@@ -732,7 +726,7 @@ Partial Public Class Form1
                 End If
                 If SetParamCmd(UpgradeAddr, Val(Cbo_Baud.Text), Val(Tb_Timeout.Text)) Then
                     SetPortBaud(Val(Cbo_Baud.Text))
-                    If SearchDeviceCmd(UpgradeAddr, id, hd, fm, g_maxRetry, g_UpgradeTimerout) Then
+                    If SearchDeviceCmd(UpgradeAddr, devId, runType, devModel, g_maxRetry, g_UpgradeTimerout) Then
                         If ReadEeprom(WinShowEEP, UpgradeAddr) Then
                             SetStatus(WinShowEEP.ToolStripStatusLabel1, "地址" & UpgradeAddr & "读取完成", COLOR_MESSAGE)
                             g_ReadEepBtnPressCnt = 0

@@ -345,10 +345,10 @@ Partial Public Class Form1
     End Function
 
     Private Sub SetGroupAddCheckBoxAll(isEn As Boolean)
-        Dim holdingReg As Byte
+        Dim index As Byte
 
-        For holdingReg = 0 To 31
-            SetGroupAddrCheckBox(holdingReg, isEn)
+        For index = 0 To 31
+            SetGroupAddrCheckBox(index, isEn)
         Next
     End Sub
 
@@ -609,28 +609,27 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub CalcCRC16(buf As Byte(), len As UInt32, ByRef outBuf As Byte(), ByRef outLen As UInt16)
         Dim addr As UInt32 = g_HexStartAdd_For_C1
-        Dim sum As UInt32 = 0
-        Dim crc16_float As UInt16 = 0
+        Dim crc As UInt16 = 0
         Dim crcBufIndex As UInt16 = 0
         Dim returnStr As String = ""
         ' This is a Do...Loop While, so at least one CRC is always produced, even when len does
         ' not exceed the start address.
         Do
             If g_DevType = DEV_TYPE.PELRETIA_C1 Then
-                crc16_float = CRC16.NetCRC16(buf, addr, &H800, returnStr)
+                crc = CRC16.NetCRC16(buf, addr, &H800, returnStr)
 
-                outBuf(crcBufIndex) = CByte(crc16_float \ 256)
-                crcBufIndex += CUShort(1)
-                outBuf(crcBufIndex) = CByte(crc16_float Mod 256)
-                crcBufIndex += CUShort(1)
+                outBuf(crcBufIndex) = CByte(crc \ 256)
+                crcBufIndex += 1
+                outBuf(crcBufIndex) = CByte(crc Mod 256)
+                crcBufIndex += 1
                 addr += &H800
             Else
-                crc16_float = CRC16.NetCRC16(buf, addr, &H200, returnStr)
+                crc = CRC16.NetCRC16(buf, addr, &H200, returnStr)
 
-                outBuf(crcBufIndex) = CByte(crc16_float \ 256)
-                crcBufIndex += CUShort(1)
-                outBuf(crcBufIndex) = CByte(crc16_float Mod 256)
-                crcBufIndex += CUShort(1)
+                outBuf(crcBufIndex) = CByte(crc \ 256)
+                crcBufIndex += 1
+                outBuf(crcBufIndex) = CByte(crc Mod 256)
+                crcBufIndex += 1
                 addr += &H200
             End If
         Loop While addr < len
@@ -646,22 +645,20 @@ Partial Public Class Form1
         Dim sum As Int64 = 0
         Dim addr As UInt32 = 0
         Dim index As UInt16 = 0
-        Dim byteSum As Int64
 
         Do
             index = 0
             Do
                 sum += buf(addr + index)
                 sum = sum And &HFFFFFFFF
-                index += CUShort(1)
+                index += 1
             Loop While index <= 127
             addr = 128 + addr
         Loop While addr < len
-        byteSum = sum
-        resultBuf(0) = byteSum \ &H1000000 And 255
-        resultBuf(1) = byteSum \ 65536 And 255
-        resultBuf(2) = byteSum \ 256 And 255
-        resultBuf(3) = byteSum And 255
+        resultBuf(0) = sum \ &H1000000 And 255
+        resultBuf(1) = sum \ 65536 And 255
+        resultBuf(2) = sum \ 256 And 255
+        resultBuf(3) = sum And 255
     End Sub
 
     ''' <summary>

@@ -465,9 +465,9 @@ Partial Public Class Form1
             Dim chkBit As UInt16 = &H1US
 
             For j = &H0 To &H7
-                If ((addrBuf((i)) And chkBit) <> &H0) Then
+                If ((addrBuf(i) And chkBit) <> &H0) Then
                     retAddr = (i * 8) + j
-                    rowItemInfo.index = (row)
+                    rowItemInfo.index = row
                     rowItemInfo.upgradeCheck = True
                     rowItemInfo.address = retAddr
                     rowItemInfo.devId = ""
@@ -541,9 +541,9 @@ Partial Public Class Form1
                 For Each row In DataGridView1.Rows
                     Dim state As Boolean
                     Dim addr As Integer
-                    Dim retryMsg As String
+                    Dim devModel As String
                     Dim syncFlag As Boolean
-                    Dim typeFlag As Boolean
+                    Dim searchResult As Boolean
 
                     ' j is the 1-based row number for the log and rowIndex the 0-based index for
                     ' showItemStatus. Both advance for unchecked rows as well.
@@ -565,8 +565,8 @@ Partial Public Class Form1
                         addr = itemInfo.address
                         showItemStatus(rowIndex, "Operation...", COLOR_MESSAGE)
                         syncFlag = False
-                        retryMsg = ""
-                        typeFlag = False
+                        devModel = ""
+                        searchResult = False
                         g_UpgradeRetryCnt = 0
                         RichTextBox1.AppendText(vbNewLine & "行号：" & j & "开始握手!" & vbNewLine)
                         Do
@@ -581,12 +581,12 @@ Partial Public Class Form1
                             ' which finds one left there by an earlier attempt. Only if that fails
                             ' is it searched for as an application at the chosen rate. Each search
                             ' uses a 100 ms timeout.
-                            typeFlag = SearchDeviceCmd(addr, devId, runType, retryMsg, g_maxRetry, 100)
-                            If (typeFlag = False) Then
+                            searchResult = SearchDeviceCmd(addr, devId, runType, devModel, g_maxRetry, 100)
+                            If (searchResult = False) Then
                                 SetPortBaud(Val(Cbo_Baud.Text))
-                                typeFlag = AllAppSearchDeviceCmd(addr, devId, runType, retryMsg, g_maxRetry, 100)
+                                searchResult = AllAppSearchDeviceCmd(addr, devId, runType, devModel, g_maxRetry, 100)
                             End If
-                            If (typeFlag) Then
+                            If (searchResult) Then
                                 g_UpgradeRetryCnt = 0
                                 RichTextBox1.AppendText(vbNewLine & "行号：" & j & "握手成功!" & vbNewLine)
                                 RichTextBox1.AppendText(vbNewLine & "行号：" & j & "开始跳转到Bootloader!" & vbNewLine)
@@ -606,7 +606,7 @@ Partial Public Class Form1
                                             Else
                                                 SetPortBaud(HANDSHAKE_BAUD)
                                             End If
-                                            If (SearchDeviceCmd(addr, devId, runType, retryMsg, g_maxRetry, g_UpgradeTimerout)) Then
+                                            If (SearchDeviceCmd(addr, devId, runType, devModel, g_maxRetry, g_UpgradeTimerout)) Then
                                                 syncFlag = True
                                             End If
                                         End If
@@ -626,7 +626,7 @@ Partial Public Class Form1
                                                     SetStatus("DevAdd: " & addr & ",Handshaking...", COLOR_MESSAGE)
                                                     ' This handshake, the first at the newly set rate,
                                                     ' gets three more retries than the other commands.
-                                                    If (SearchDeviceCmd(addr, devId, runType, retryMsg, g_maxRetry + 3, g_UpgradeTimerout)) Then
+                                                    If (SearchDeviceCmd(addr, devId, runType, devModel, g_maxRetry + 3, g_UpgradeTimerout)) Then
                                                         g_UpgradeRetryCnt = 0
                                                         RichTextBox1.AppendText(vbNewLine & "行号：" & j & "在boot区握手成功，开始写入Flash!" & vbNewLine)
                                                         Do

@@ -51,10 +51,10 @@ Public Class PelretiaBus
 
     Public Function SearchDeviceCmd(ByVal devType As Byte, ByVal port As System.IO.Ports.SerialPort, ByVal address As Byte,
                                     ByRef devId As String, ByRef bootFlag As String, ByRef devModel As String,
-                                    ByVal groupFlag As Boolean, ByVal val As DEV_TYPE,
+                                    ByVal groupFlag As Boolean, ByVal busType As DEV_TYPE,
                                     Optional ByVal maxRetry As Integer = 3, Optional ByVal timeout As Integer = 100) As Boolean
 
-        g_DevType = val
+        g_DevType = busType
         Array.Clear(g_SendBuffer, 0, g_SendBuffer.Length)
         Array.Clear(g_RecvBuffer, 0, g_RecvBuffer.Length)
         FillSendBuf(devType, g_SendBuffer, CMD.LOADER_CMD_SEARCH, 0, address, groupFlag)
@@ -73,10 +73,10 @@ Public Class PelretiaBus
     End Function
 
     Public Function JumpBootCmd(ByVal devType As Byte, ByVal port As System.IO.Ports.SerialPort, ByVal address As Byte,
-                                ByVal groupFlag As Boolean, ByVal val As DEV_TYPE,
+                                ByVal groupFlag As Boolean, ByVal busType As DEV_TYPE,
                                 ByVal maxRetry As Integer, ByVal timeout As Integer) As Boolean
 
-        g_DevType = val
+        g_DevType = busType
         Array.Clear(g_SendBuffer, 0, g_SendBuffer.Length)
         Array.Clear(g_RecvBuffer, 0, g_RecvBuffer.Length)
         FillSendBuf(devType, g_SendBuffer, CMD.LOADER_CMD_JUMP_TO_BOOT, 0, address, groupFlag)
@@ -239,11 +239,11 @@ Public Class PelretiaBus
     ' 阻塞延时函数 单位为ms
     ' 最大延时时间为24.8天 调用这个函数时多加注意
     Private Sub Delay(ByVal time As Integer)
-        Dim szStopwatchTick As Integer = My.Computer.Clock.TickCount + time
+        Dim waitTick As Integer = My.Computer.Clock.TickCount + time
         Do
             ' DoEvents keeps the form responsive, so UI events can run during the wait.
             System.Windows.Forms.Application.DoEvents()
-        Loop Until (My.Computer.Clock.TickCount > szStopwatchTick)
+        Loop Until (My.Computer.Clock.TickCount > waitTick)
     End Sub
 
     Private Function CalcCheckSum(ByVal buf() As Byte, ByVal len As UInt16) As Byte
