@@ -1,7 +1,3 @@
-Imports System.Math
-Imports System.Net.Sockets
-Imports System.Drawing.Printing
-
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 

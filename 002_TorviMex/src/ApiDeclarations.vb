@@ -6,13 +6,6 @@ Partial Module FileIOApiDeclarations
     ' What CreateFile gives when the open fails.
     Public ReadOnly INVALID_HANDLE_VALUE As New IntPtr(-1)
 
-    ' HIDClass takes its size with Len, which allows no IntPtr field, and never passes it on.
-    Public Structure SECURITY_ATTRIBUTES
-        Public nLength As Int32
-        Public lpSecurityDescriptor As Int32
-        Public bInheritHandle As Int32
-    End Structure
-
     Public Structure OVERLAPPED
         Public Internal As IntPtr
         Public InternalHigh As IntPtr

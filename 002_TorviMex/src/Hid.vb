@@ -335,31 +335,20 @@ Class HIDClass
         Try
 
 
-            Dim Security As SECURITY_ATTRIBUTES
             Dim DetailDataBuffer() As String
             ReDim DetailDataBuffer(127)
             Dim HIDInfo As Boolean
             Dim hidGuid As System.Guid '"{4d1e55b2-f16f-11cf-88cb-001111000030}"
             hidGuid = System.Guid.Empty
-            Dim strGuid As String
             Dim MyDeviceDetected As Boolean = False
 
             DeviceDetected = False
-            ' Set the Length in bytes of the SECURITY_ATTRIBUTES structure.
-
-            Security.lpSecurityDescriptor = 0
-            Security.bInheritHandle = True
-
-            Security.nLength = Len(Security)
-
             ' Get the GUID for all system HIDs from the system.
 
             HidD_GetHidGuid(hidGuid)
 
 
-            ' Convert the Guid structure hidGuid to text.
             Dim i As Integer
-            strGuid = hidGuid.ToString
 
             MyDeviceDetected = FindDeviceFromGuid(hidGuid, DetailDataBuffer)
 
@@ -518,14 +507,12 @@ Class HIDClass
         Try
 
 
-            Dim Security As SECURITY_ATTRIBUTES
             Dim DetailDataBuffer() As String
             ReDim DetailDataBuffer(127)
             Dim HIDAttributes As HIDD_ATTRIBUTES
             Dim HIDInfo As Boolean
             Dim hidGuid As System.Guid '"{4d1e55b2-f16f-11cf-88cb-001111000030}"
             hidGuid = System.Guid.Empty
-            Dim strGuid As String
             Dim MyDeviceDetected As Boolean = False
             Dim HIDHandle As IntPtr
             Dim MySerialNumber As String
@@ -534,20 +521,11 @@ Class HIDClass
 
             Dim i As Integer
 
-            ' Set the Length in bytes of the SECURITY_ATTRIBUTES structure.
-
-            Security.lpSecurityDescriptor = 0
-            Security.bInheritHandle = True
-
-            Security.nLength = Len(Security)
-
             ' Get the GUID for all system HIDs from the system.
 
             HidD_GetHidGuid(hidGuid)
 
 
-            ' Convert the Guid structure hidGuid to text.
-            strGuid = hidGuid.ToString
 
             MyDeviceDetected = FindDeviceFromGuid(hidGuid, DetailDataBuffer)
 
@@ -648,10 +626,7 @@ Class HIDClass
 
         Dim PreparsedData As IntPtr = Nothing
         Dim bResult As Boolean
-        Dim sData As String
         Dim lResult As Int32
-        Dim TempData(29) As Byte
-        Dim Bytes(1023) As Byte
         Try
 
             ' ***
@@ -659,7 +634,6 @@ Class HIDClass
             ' ***
 
             bResult = HidD_GetPreparsedData(deviceHandle, PreparsedData)
-            sData = (System.Convert.ToBase64String(TempData))
             ' ***
             ' API function: HidP_GetCaps
             ' ***
@@ -746,14 +720,7 @@ Class HIDClass
         ' and a timeout value.
 
 
-        Dim sa As SECURITY_ATTRIBUTES = Nothing ' Dim's a SECURITY_ATTRIBUTES structure.
-
-        'Populate security structure
         Try
-            sa.lpSecurityDescriptor = 0
-            sa.bInheritHandle = True
-            sa.nLength = Len(sa)
-
             ' ***
             ' Create an event object
             ' use a single overlapped structure for ReadFile
